@@ -1,0 +1,39 @@
+Imports RenleTro
+Imports RenleTro.Logger
+Imports RenleTro.Utilities
+Imports Westwind.Utilities
+Imports Westwind.Utilities.Configuration
+
+Public Class App
+
+
+    Public Shared Configuration As New AppConfig()
+
+
+    ''' <summary>
+    ''' Runs once, on the first access to App. The second Initialize is outside the Try, so if it
+    ''' throws, every later use of App fails.
+    ''' </summary>
+    Shared Sub New()
+
+        Try
+            Configuration.Initialize()
+        Catch ex As Exception
+            'Replace the configuration corrupted file
+            Dim FileLogPath As String = CType(Configuration.Provider, ConfigurationFileConfigurationProvider(Of AppConfig)).ConfigurationFile
+            Dim LogPath As String = IO.Path.GetDirectoryName(FileLogPath)
+
+            Dim brokenFile As String = IO.Path.Combine(LogPath, String.Format("{0}.broken.{1}.config", "configuration", Date.Now.ToString("yyyy-MM-dd_HH-mm-ss")))
+            ' The bad file must be moved before the new instance initializes. Otherwise it would
+            ' read the same file again. Names are stamped to the second.
+            IO.File.Move(FileLogPath, brokenFile)
+
+            Configuration = New AppConfig()
+            Configuration.Initialize()
+
+            Logging.Log(LogLevel.Error, "Something went wrong with the App Configuration. Restoring a default copy.", ex)
+        End Try
+
+    End Sub
+
+End Class

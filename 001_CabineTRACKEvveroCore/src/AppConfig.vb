@@ -1,0 +1,132 @@
+Imports Westwind.Utilities
+Imports Westwind.Utilities.Configuration
+Imports Core
+
+''' <summary>
+''' Settings are loaded and saved through the Westwind AppConfiguration base class. The provider
+''' built below decides where the file is stored.
+''' </summary>
+Public Class AppConfig
+    Inherits AppConfiguration
+
+    Friend Const CoreNamespace As String = "CabineTRACK.Evvero.Core"
+
+
+    Private Const DEFAULT_VERBOSE_LOGGING_ENABLED As Boolean = False
+
+    Private Const DEFAULT_PORTAL_OBSERVATIONS_PURGE_DAYS As Integer = 180
+
+    Private Const DEFAULT_OBSERVATION_LOG_PURGE_DAYS As Integer = 180
+
+
+    Private Const DEFAULT_LD_LOCAL_RFID_STORAGE_PATH As String = ".\RFID"
+
+    Private Const DEFAULT_LD_SQL_RFID_DATABASE_NAME As String = "Evvero_RFID"
+
+    Private Const DEFAULT_LD_SQL_RFID_INTEGRATED_SECURITY As Boolean = True
+
+    Private Const DEFAULT_LD_SQL_RFID_USER As String = ""
+
+    Private Const DEFAULT_LD_SQL_RFID_PASSWORD As String = ""
+
+
+    Private Const DEFAULT_HOSTING_RFID_FILESYSTEM_PATH As String = ".\RFID"
+
+    Private Const DEFAULT_HOSTING_RFID_DATABASE_NAME As String = "Evvero_RFID"
+
+    Private Const DEFAULT_HOSTING_RFID_INTEGRATED_SECURITY As Boolean = True
+
+    Private Const DEFAULT_HOSTING_RFID_USER As String = ""
+
+    Private Const DEFAULT_HOSTING_RFID_PASSWORD As String = ""
+
+
+    Private Const DEFAULT_HOSTING_RFID_LINKED_SERVER_NAME As String = "[rfid_main].[oe].[dbo]"
+
+
+    Public Property VerboseLoggingEnabled As Boolean
+
+    Public Property PortalObservationsPurgeDays As Integer
+
+    Public Property ObservationLogPurgeDays As Integer
+
+
+    Public Property SQLCabineTRACKDataSource As String
+
+    Public Property SQLCabineTRACKInitialCatalog As String
+
+    Public Property SQLCabineTRACKIntegratedSecurity As Boolean
+
+    Public Property SQLCabineTRACKUser As String
+
+    Public Property SQLCabineTRACKPassword As String
+
+
+    Public Property SQLEvveroDataSource As String
+
+    Public Property SQLEvveroInitialCatalog As String
+
+    Public Property SQLEvveroIntegratedSecurity As Boolean
+
+    Public Property SQLEvveroUser As String
+
+    Public Property SQLEvveroPassword As String
+
+    Public Property SQLEvveroLinkedServer As String
+
+
+    ''' <summary>
+    ''' Overwrites every setting with the constants above. Logins and passwords are cleared to
+    ''' empty, whatever was loaded before.
+    ''' </summary>
+    Public Sub SetDefaults()
+        VerboseLoggingEnabled = DEFAULT_VERBOSE_LOGGING_ENABLED
+
+        PortalObservationsPurgeDays = DEFAULT_PORTAL_OBSERVATIONS_PURGE_DAYS
+        ObservationLogPurgeDays = DEFAULT_OBSERVATION_LOG_PURGE_DAYS
+
+
+        SQLCabineTRACKDataSource = DEFAULT_LD_LOCAL_RFID_STORAGE_PATH
+        SQLCabineTRACKInitialCatalog = DEFAULT_LD_SQL_RFID_DATABASE_NAME
+        SQLCabineTRACKIntegratedSecurity = DEFAULT_LD_SQL_RFID_INTEGRATED_SECURITY
+        SQLCabineTRACKUser = ""
+        SQLCabineTRACKPassword = ""
+
+        SQLEvveroDataSource = DEFAULT_HOSTING_RFID_FILESYSTEM_PATH
+        SQLEvveroInitialCatalog = DEFAULT_HOSTING_RFID_DATABASE_NAME
+        SQLEvveroIntegratedSecurity = DEFAULT_HOSTING_RFID_INTEGRATED_SECURITY
+        SQLEvveroUser = ""
+        SQLEvveroPassword = ""
+        SQLEvveroLinkedServer = DEFAULT_HOSTING_RFID_LINKED_SERVER_NAME
+    End Sub
+
+    ''' <summary>
+    ''' App casts Provider to ConfigurationFileConfigurationProvider(Of AppConfig) when recovering
+    ''' from a bad file. Returning a different provider type here makes that cast throw.
+    ''' </summary>
+    Protected Overrides Function OnCreateDefaultProvider(sectionName As String, configData As Object) As IConfigurationProvider
+        'If the following directory does not exist create it
+        Dim appFolderInfo As IO.DirectoryInfo
+
+        ' The folder must exist before the provider can write AppConfig.config into it.
+        ' CreateDirectory also creates a missing company-level parent folder.
+        If Not IO.Directory.Exists(DatabasePaths.GetDataFolder()) Then
+            appFolderInfo = IO.Directory.CreateDirectory(DatabasePaths.GetDataFolder())
+        End If
+
+        Dim config As New ConfigurationFileConfigurationProvider(Of AppConfig)()
+
+        config.ConfigurationSection = sectionName
+        ' The settings file lives in the per-user folder from GetDataFolder. App moves this exact
+        ' path aside when the file cannot be read.
+        config.ConfigurationFile = IO.Path.Combine(DatabasePaths.GetDataFolder(), "AppConfig.config")
+
+        config.PropertiesToEncrypt = "ftp_Password,smtp_Password" ' comma delimited list of Application properties that are encrypted
+
+        config.EncryptionKey = "ENCRYPTION_KEY_PLACEHOLDER"
+
+        Return config
+
+    End Function
+
+End Class

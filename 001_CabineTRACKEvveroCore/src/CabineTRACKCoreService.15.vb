@@ -1,0 +1,201 @@
+Imports RenleTro.CabineTRACK.Evvero
+Imports System.Data.SqlClient
+Imports RenleTro.CabineTRACK.Evvero.Core
+Imports RenleTro.Logger
+Imports System.ServiceModel
+Imports System.ServiceModel.Description
+
+Partial Public Class CabineTRACKCoreService
+    Implements ICoreService
+
+    ''' <summary>
+    ''' Runs usp_GetMiscLabelData for one item and fills data from the result. Returns True only
+    ''' when the query, the reading of rows and the read of the output parameter all succeed; each
+    ''' failure is logged.
+    ''' </summary>
+    Private Function GetMiscLabelData2(ByVal connection As SqlConnection, ByVal itemCode As String, ByVal completedByUnixTime As Integer, ByVal completedByDateZone2 As Integer, ByRef data As MiscLabelDataRecord) As Boolean
+        Dim success As Boolean = False
+
+        ' Assigned before any database work, so the caller always gets a non-null record, even on
+        ' failure or when no row comes back.
+        data = New MiscLabelDataRecord
+
+        Try
+            Using command As SqlCommand = connection.CreateCommand
+
+                command.CommandText = App.Configuration.SqlClientLib & ".usp_GetMiscLabelData"
+                command.CommandType = CommandType.StoredProcedure
+
+                ' This inner handler logs query and reading failures. The outer handler logs
+                ' failures raised while creating the command.
+                Try
+                    Dim itemCodeParameter As SqlParameter = command.Parameters.AddWithValue(KindredStrings.ID_PARAM, itemCode)
+
+                    Dim completedByUnixTimeParameter As SqlParameter = command.Parameters.AddWithValue(KindredStrings.COMPLETED_BY_UNIX_TIME_PARAM, completedByUnixTime)
+
+                    command.Parameters.AddWithValue(KindredStrings.COMPLETED_BY_DATE_ZONE2_PARAM, completedByDateZone2)
+
+                    Dim stationMasterIdParameter As SqlParameter = command.Parameters.Add(KindredStrings.STATION_MASTER_ID_PARAM, SqlDbType.Int)
+                    command.Parameters(KindredStrings.STATION_MASTER_ID_PARAM).Direction = ParameterDirection.Output
+
+                    Using reader As SqlDataReader = command.ExecuteReader
+                        While reader.Read
+
+                            Dim record As MiscLabelDataRecord = New MiscLabelDataRecord
+                            record.RecId = GetInt(reader(KindredStrings.REC_ID_FIELD))
+                            record.ProductionNumber = GetInt(reader(KindredStrings.PROD_NUM_FIELD))
+                            record.PackageNumber = GetInt(reader(KindredStrings.PACKAGE_NUM_FIELD))
+                            record.ItemName = GetString(reader(KindredStrings.ITEM_NAME_FIELD), , False)
+                            record.Qty = GetInt(reader(KindredStrings.QTY_FIELD))
+                            record.UOM = GetString(reader(KindredStrings.UOM_FIELD), , False)
+                            record.CurrItemName = GetString(reader(KindredStrings.CURR_ITEM_NAME_FIELD), , False)
+                            record.WoodType = GetString(reader(KindredStrings.WOOD_TYPE_FIELD), , False)
+                            record.Finish = GetString(reader(KindredStrings.FINISH_FIELD), , False)
+                            record.Sheen = GetString(reader(KindredStrings.SHEEN_FIELD), , False)
+                            record.Spatter = GetString(reader(KindredStrings.SPATTER_FIELD), , False)
+                            record.Distressing = GetString(reader(KindredStrings.DISTRESSING_FIELD), , False)
+                            record.ScheduleNumber = GetString(reader(KindredStrings.SCHEDULE_NUM_FIELD), , False)
+                            ' A missing delivery date becomes Date.MinValue rather than raising an
+                            ' error.
+                            record.CompletedByDate = GetDateTime(reader(KindredStrings.DELIVERY_DATE_FIELD), Date.MinValue)
+                            record.WorkOrder = GetString(reader(KindredStrings.WO_NUM_FIELD), , False)
+                            record.ItemType = GetString(reader(KindredStrings.ITEM_TYPE_FIELD), , False)
+                            record.MNum = GetInt(reader(KindredStrings.MNUM_FIELD))
+                            ' Each row replaces the previous one, so when several rows come back
+                            ' the last one is kept.
+                            data = record
+
+                        End While
+                    End Using
+
+                    ' Output parameters are only filled once the reader is closed, so this read
+                    ' must stay after the Using block. A DBNull value makes CInt throw, and the
+                    ' call then reports failure.
+                    Dim stationMasterId As Integer = CInt(command.Parameters(KindredStrings.STATION_MASTER_ID_PARAM).Value)
+                    success = True
+                Catch ex As Exception
+                    LogError(LogLevel.Error, KindredStrings.GET_MISC_LABEL_DATA_QUERY_FAIL_RESPONSE, ex.Message)
+                End Try
+            End Using
+        Catch ex As Exception
+            LogError(LogLevel.Error, KindredStrings.GET_MISC_LABEL_DATA_FAIL_RESPONSE, ex.Message)
+        End Try
+
+        Return success
+    End Function
+
+    ''' <summary>
+    ''' Runs usp_GetMiscLabelCount for an item and barcode. response is written only when
+    ''' RecordExists accepts the scalar; otherwise it keeps whatever the caller passed in.
+    ''' </summary>
+    Private Function GetMiscLabelCount2(ByVal connection As SqlConnection, ByVal itemCode As String, ByVal miscLabelBarcode As String, ByRef response As MiscLabelCountResponse) As Boolean
+
+        Dim success As Boolean = False
+
+        Dim labelCount As Object = Nothing
+
+        Dim miscLabelCountRecord As MiscLabelCountRecord = New MiscLabelCountRecord
+
+        Try
+            Using command As SqlCommand = connection.CreateCommand
+                command.CommandText = KindredStrings.SQL_CLIENT_LIB & ".usp_GetMiscLabelCount"
+                command.CommandType = CommandType.StoredProcedure
+
+                Dim itemCodeParameter As SqlParameter = command.Parameters.AddWithValue(KindredStrings.ITEM_CODE_PARAM, itemCode)
+
+                Dim misclabelBarcodeParameter As SqlParameter = command.Parameters.AddWithValue(KindredStrings.MISC_LABEL_BARCODE_PARAM, miscLabelBarcode)
+
+                labelCount = command.ExecuteScalar
+
+                If RecordExists(labelCount) Then
+
+                    ' CInt throws if the scalar is not numeric.
+                    miscLabelCountRecord.LabelCount = CInt(labelCount)
+
+                    response.MiscLabelCount = miscLabelCountRecord
+
+                    success = True
+                End If
+            End Using
+        Catch ex As Exception
+            success = True
+
+            LogError(LogLevel.Error, KindredStrings.GET_MISC_LABEL_COUNT_FAIL_RESPONSE, ex.Message)
+        End Try
+
+        Return success
+    End Function
+
+    ''' <summary>
+    ''' Opens and disposes its own connection. The result is True only when the connection opens and
+    ''' RefreshStationAuth returns True.
+    ''' </summary>
+    Friend Shared Function LoadMiscLabelsForStation(ByVal station As StationMaster) As Boolean
+        Dim success As Boolean = False
+
+        Try
+            Using connection As SqlConnection = New SqlConnection(Global.Core.DatabasePaths.BuildCabineTrackConnection())
+                Dim errorMessage As String = ""
+                ' If the connection fails to open, no exception is raised here and the method
+                ' returns False.
+                If TryOpenConnection(connection, errorMessage) Then
+                    success = RefreshStationAuth(connection, station)
+                End If
+            End Using
+        Catch ex As Exception
+            success = False
+            LogError(LogLevel.Error, KindredStrings.LOAD_MISC_LABELS_FAIL_RESPONSE, ex)
+        End Try
+
+        Return success
+    End Function
+
+    ''' <summary>
+    ''' Runs a fixed SQL text on a new connection. True means only that it ran without throwing,
+    ''' whatever the number of rows affected.
+    ''' </summary>
+    Friend Shared Function ExecuteCommandWithResult() As Boolean
+        Dim success As Boolean = False
+
+        Try
+            Using connection As SqlConnection = New SqlConnection(Global.Core.DatabasePaths.BuildCabineTrackConnection())
+                Dim errorMessage As String = ""
+                If TryOpenConnection(connection, errorMessage) Then
+                    Using command As SqlCommand = New SqlCommand(KindredStrings.EXECUTE_COMMAND_WITH_RESULT_SQL, connection)
+                        Dim rowsAffected As Integer = command.ExecuteNonQuery
+                        success = True
+                    End Using
+                End If
+            End Using
+        Catch ex As Exception
+            LogError(LogLevel.Error, KindredStrings.EXECUTE_COMMAND_WITH_RESULT_FAIL_RESPONSE, ex)
+            success = False
+        End Try
+
+        Return success
+    End Function
+
+    ''' <summary>
+    ''' Same as ExecuteCommandWithResult but with different fixed SQL text; no row count is read.
+    ''' </summary>
+    Friend Shared Function ExecuteCommandWithoutResult() As Boolean
+        Dim success As Boolean = False
+
+        Try
+            Using connection As SqlConnection = New SqlConnection(Global.Core.DatabasePaths.BuildCabineTrackConnection())
+                Dim errorMessage As String = ""
+                If TryOpenConnection(connection, errorMessage) Then
+                    Using command As SqlCommand = New SqlCommand(KindredStrings.EXECUTE_COMMAND_WITHOUT_RESULT_SQL, connection)
+                        command.ExecuteNonQuery()
+                        success = True
+                    End Using
+                End If
+            End Using
+        Catch ex As Exception
+            LogError(LogLevel.Error, KindredStrings.EXECUTE_COMMAND_WITHOUT_RESULT_FAIL_RESPONSE, ex)
+            success = False
+        End Try
+
+        Return success
+    End Function
+End Class
