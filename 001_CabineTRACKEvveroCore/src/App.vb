@@ -31,7 +31,7 @@ Public Class App
             Configuration = New AppConfig()
             Configuration.Initialize()
 
-            Logging.Log(LogLevel.Error, "Something went wrong with the App Configuration. Restoring a default copy.", ex)
+            Logger.Log(LogLevel.Error, "Something went wrong with the App Configuration. Restoring a default copy.", ex)
         End Try
 
     End Sub

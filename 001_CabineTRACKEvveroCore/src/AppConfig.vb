@@ -75,6 +75,39 @@ Public Class AppConfig
     Public Property SQLEvveroLinkedServer As String
 
 
+    ' Schema prefixes of the procedures the core service calls.
+    Public Property StoredProcedurePrefix As String
+
+    Public Property StoredProcedureSchema As String
+
+    Public Property SchemaPrefix As String
+
+    Public Property ProcedurePrefix As String
+
+    Public Property SqlClientLib As String
+
+    Public Property ReceiveComponentsStoredProcedureName As String
+
+
+    Public Sub New()
+        SetDefaults()
+    End Sub
+
+    ''' <summary>
+    ''' The connection string of the CabineTRACK store, as the core service opens it.
+    ''' </summary>
+    Public Function MessageStoreCS() As String
+        Return DatabasePaths.BuildCabineTrackConnection()
+    End Function
+
+    ''' <summary>
+    ''' The connection string of the Evvero store.
+    ''' </summary>
+    Public Function NotifyStoreCS() As String
+        Return DatabasePaths.BuildEvveroConnection()
+    End Function
+
+
     ''' <summary>
     ''' Overwrites every setting with the constants above. Logins and passwords are cleared to
     ''' empty, whatever was loaded before.
@@ -98,6 +131,13 @@ Public Class AppConfig
         SQLEvveroUser = ""
         SQLEvveroPassword = ""
         SQLEvveroLinkedServer = DEFAULT_HOSTING_RFID_LINKED_SERVER_NAME
+
+        StoredProcedurePrefix = "dbo."
+        StoredProcedureSchema = "dbo."
+        SchemaPrefix = "dbo."
+        ProcedurePrefix = "dbo."
+        SqlClientLib = "dbo"
+        ReceiveComponentsStoredProcedureName = "dbo.ReceiveComponents"
     End Sub
 
     ''' <summary>

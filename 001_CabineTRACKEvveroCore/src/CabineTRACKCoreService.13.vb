@@ -10,7 +10,7 @@ Imports Core
 #End Region
 
 Partial Public Class CabineTRACKCoreService
-	Inherits ICoreService
+	Implements ICoreService
 
 #Region "Private Methods"
 

@@ -13,6 +13,7 @@ Partial Public Class CabineTRACKCoreService
 
     Private Shared Function RefreshStationAuth(ByVal sqlcnx As SqlConnection, ByRef st_obj As StationMaster) As Boolean
         Dim ret As Boolean = False
+        Dim authToken As String = st_obj.AuthToken
         ' The token is cleared and the timestamp set before the query, so the caller's object
         ' keeps these values even when the query fails.
         st_obj.AuthToken = Nothing
@@ -23,6 +24,7 @@ Partial Public Class CabineTRACKCoreService
                 ' This binds the UtcNow just set above, so only rows with an older timestamp can
                 ' match.
                 Dim timestampParam As SqlParameter = sqlDataAdapter1.Parameters.AddWithValue("@AuthTimestamp", st_obj.AuthTimestamp)
+                sqlDataAdapter1.Parameters.AddWithValue("@AuthToken", If(authToken, ""))
                 sqlDataAdapter1.Parameters.AddWithValue("@StationName", st_obj.Name)
                 ' Returns True only when the first column of the first row equals 1.
                 ret = (sqlDataAdapter1.ExecuteScalar() = 1)
@@ -40,6 +42,7 @@ Partial Public Class CabineTRACKCoreService
         Try
             Using sqlDataAdapter1 As SqlCommand = sqlCnx.CreateCommand()
                 sqlDataAdapter1.CommandText = "UpdateLineServer_by_AuthID_AuthToken"
+                sqlDataAdapter1.CommandType = CommandType.StoredProcedure
                 Dim authIdParam As SqlParameter = sqlDataAdapter1.Parameters.AddWithValue("@AuthId", st_obj.AuthId)
                 Dim authTokenParam As SqlParameter = sqlDataAdapter1.Parameters.AddWithValue("@AuthToken", st_obj.AuthToken)
                 Dim timestampParam As SqlParameter = sqlDataAdapter1.Parameters.AddWithValue("@AuthTimestamp", st_obj.AuthTimestamp)

@@ -71,7 +71,7 @@ Partial Public Class CabineTRACKCoreService
                 Try
 
                     Using SqlCmd = SqlConn.CreateCommand
-                        SqlCmd.CommandText = My.Resources.SProc_DBStationMasterAdd
+                        SqlCmd.CommandText = My.Resources.SProc_DBStationMasterUpdt
                         SqlCmd.Parameters.AddWithValue(My.Resources.DBSPrmMk_StationMaster_Description, StnMaster.Description)
                         SqlCmd.Parameters.AddWithValue(My.Resources.DBSPrmMk_StationMaster_ActivationKey, StnMaster.ActivationKey)
                         SqlCmd.Parameters.AddWithValue(My.Resources.DBSPrmMk_StationMaster_CreationDate, StnMaster.CreationDate)
@@ -97,7 +97,7 @@ Partial Public Class CabineTRACKCoreService
             If TryOpenConnection(SqlConn, ErrMsg) Then
                 Try
 
-                    Using SqlCmd = New SqlClient.SqlCommand(My.Resources.SProc_DBStationMasterUpdt, SqlConn)
+                    Using SqlCmd = New SqlClient.SqlCommand(My.Resources.SProc_DBStationMasterAdd, SqlConn)
                         SqlCmd.Parameters.AddWithValue(My.Resources.DBSPrmMk_StationMaster_Name, StnMaster.Name)
                         SqlCmd.Parameters.AddWithValue(My.Resources.DBSPrmMk_StationMaster_Description, StnMaster.Description)
                         ' LastLogon is stamped with the server's local time at the moment of

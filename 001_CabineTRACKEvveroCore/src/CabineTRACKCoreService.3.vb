@@ -8,7 +8,7 @@ Imports Westwind.Utilities
 Partial Public Class CabineTRACKCoreService
   Implements RenleTro.CabineTRACK.Evvero.Core.ICoreService
 
-  Private Shared _transactionReceivedHandler As ClientTransactionReceivedDelegate
+  Private Shared _transactionReceivedHandler As ClientTransactionReceivedDelegate = Sub(Stn, Tx) RaiseEvent ClientTransactionReceived(Stn, Tx)
 
   Public Function GetMiscLabelCount(ByVal Authtoken As String, ByVal WorkOrder As String, ByVal ProdNbr As Integer) As MiscLabelCountResponse Implements ICoreService.GetMiscLabelCount
     Dim sw As Stopwatch = Stopwatch.StartNew()

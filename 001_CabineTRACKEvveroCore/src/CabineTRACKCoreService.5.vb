@@ -57,7 +57,7 @@ Partial Public Class CabineTRACKCoreService
             ' The method returns False only when an exception is caught. An empty result still
             ' returns True with an empty list.
             lTestMode = False
-            mylog.Log(LogLevel.Exception, My.Resources.EX_CORESERVICE_INJECTCHILDLABELRECORD, ex.Message)
+            Logger.Log(LogLevel.Exception, My.Resources.EX_CORESERVICE_INJECTCHILDLABELRECORD, ex.Message)
         End Try
 
         Return lTestMode
@@ -119,14 +119,14 @@ Partial Public Class CabineTRACKCoreService
                     out_errorMessage = ex.Message
                     ' The command text goes into the log, so the failing query can be
                     ' identified without a debugger.
-                    mylog.Log(LogLevel.Exception, cmd.CommandText & " failed while loading child labels", ex)
+                    Logger.Log(LogLevel.Exception, cmd.CommandText & " failed while loading child labels", ex)
                 End Try
 
             End Using
 
         Catch ex As Exception
             out_errorMessage = ex.Message
-            mylog.Log(LogLevel.Exception, "Unable to load child labels: {0}", ex.Message)
+            Logger.Log(LogLevel.Exception, "Unable to load child labels: {0}", ex.Message)
         End Try
 
         Return lTestMode
@@ -181,13 +181,13 @@ Partial Public Class CabineTRACKCoreService
                     lTestMode = True
 
                 Catch ex As Exception
-                    mylog.Log(LogLevel.Exception, "Unable to read the label counter", ex)
+                    Logger.Log(LogLevel.Exception, "Unable to read the label counter", ex)
                 End Try
 
             End Using
 
         Catch ex As Exception
-            mylog.Log(LogLevel.Exception, "Unable to load the label counter: {0}", ex.Message)
+            Logger.Log(LogLevel.Exception, "Unable to load the label counter: {0}", ex.Message)
         End Try
 
         Return lTestMode
@@ -221,7 +221,7 @@ Partial Public Class CabineTRACKCoreService
             End Using
 
         Catch ex As Exception
-            mylog.Log(LogLevel.Exception, My.Resources.EX_CORESERVICE_CREATECOMPONENTRECEIVING, ex)
+            Logger.Log(LogLevel.Exception, My.Resources.EX_CORESERVICE_CREATECOMPONENTRECEIVING, ex)
         End Try
 
         Return lTestMode
@@ -274,7 +274,7 @@ Partial Public Class CabineTRACKCoreService
             lTestMode = (1 = 1)
 
         Catch ex As Exception
-            mylog.Log(LogLevel.Exception, My.Resources.SE_ALERT_CORESERVICE_RECEIVECOMPONENTS, ex)
+            Logger.Log(LogLevel.Exception, My.Resources.SE_ALERT_CORESERVICE_RECEIVECOMPONENTS, ex)
             lTestMode = False
         End Try
 
@@ -321,7 +321,7 @@ Partial Public Class CabineTRACKCoreService
             lTestMode = True
 
         Catch ex As Exception
-            mylog.Log(LogLevel.Exception, My.Resources.EX_CORESERVICE_SAVERECEIVEREFERENCENUMBERS, ex)
+            Logger.Log(LogLevel.Exception, My.Resources.EX_CORESERVICE_SAVERECEIVEREFERENCENUMBERS, ex)
             lTestMode = False
         End Try
 
@@ -358,7 +358,7 @@ Partial Public Class CabineTRACKCoreService
             End Using
 
         Catch ex As Exception
-            mylog.Log(LogLevel.Exception, My.Resources.EX_CORESERVICE_RECEIVECOMPONENT, ex)
+            Logger.Log(LogLevel.Exception, My.Resources.EX_CORESERVICE_RECEIVECOMPONENT, ex)
             lTestMode = False
         End Try
 

@@ -44,7 +44,7 @@ Partial Public Class CabineTRACKCoreService
 
                                 ' This is checked only in debug builds, and release builds pass
                                 ' zero through to the procedure.
-                                Debug.Assert(0 <> OrderQuantity)
+                                Diagnostics.Debug.Assert(0 <> OrderQuantity)
 
                                 .ProductionNumber = DbInt(dr.Item(USUSN_Item.USUSN_QtyToBuild))
                                 .OrderQuantity = DbInt(dr.Item(USUSN_Item.USUSN_QtyOrdered))
@@ -104,7 +104,7 @@ Partial Public Class CabineTRACKCoreService
                         emp.UserId = DbStr(dr.Item(EMWD.EMWD_ID), "")
                         emp.Name = DbStr(dr.Item(EMWD.EMWD_First_Name), "")
 
-                        emp.Active = DbBool(dr.Item(EMWD.EMWD_Inactive))
+                        emp.Active = Not DbBool(dr.Item(EMWD.EMWD_Inactive))
                         result.Add(emp)
 
                     End While

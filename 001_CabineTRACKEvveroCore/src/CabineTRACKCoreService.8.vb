@@ -24,6 +24,7 @@ Partial Public Class CabineTRACKCoreService
 
             Using com As SqlCommand = c.CreateCommand()
                 com.CommandText = "[Mobile.Start_LoadData_Order_GetBySearch]"
+                com.CommandType = CommandType.StoredProcedure
                 Try
                     com.Parameters.AddWithValue("@TrailerNumber", load.Trailer)
                     com.Parameters.AddWithValue("@ShipDate", load.ShipDate)

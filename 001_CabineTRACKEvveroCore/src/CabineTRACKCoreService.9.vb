@@ -121,7 +121,7 @@ Partial Public Class CabineTRACKCoreService
 
     Catch ex As Exception
       SaveTrailerLoad = False
-      world.Log.Write(LogLevel.Warn, "CabineTRACKCoreService.CabinetInnerUpdate message[{0}] skf[{1}] Looks like a primary key violation. Level 1 save. {2}", fil, ex.Message)
+      Logger.Write(LogLevel.Warn, "CabineTRACKCoreService.CabinetInnerUpdate message[{0}] skf[{1}] Looks like a primary key violation. Level 1 save. {2}", fil, ex.Message)
     End Try
 
   End Function
@@ -149,7 +149,7 @@ Partial Public Class CabineTRACKCoreService
     Catch ex As Exception
       ExecuteIdCommand = False
       message = ex.Message
-      world.Log.Write(LogLevel.Warn, "CabineTRACKCoreService.CabinetOuterUpdate message[{0}] skf[{1}]. {2}", ex.Message)
+      Logger.Write(LogLevel.Warn, "CabineTRACKCoreService.CabinetOuterUpdate message[{0}] skf[{1}]. {2}", ex.Message)
     End Try
 
   End Function

@@ -182,7 +182,7 @@ Partial Public Class CabineTRACKCoreService
                         If r.MiscLabel IsNot Nothing Then
                             r.MiscLabel.Clear()
                         Else
-                            r.MiscLabel = New List(Of MiscLabel)
+                            r.MiscLabel = New List(Of MiscLabelRecord)
                         End If
                         If LoadFilteredLabelRecords(sqlcnx, WrkOrder, ItmNbr, Identifier, PartsItmType, Mnum, r.MiscLabel) Then
                             ' Zero rows are reported as NoRecordsReturned, not as success.

@@ -60,7 +60,7 @@ Partial Public Class CabineTRACKCoreService
                 ElseIf String.IsNullOrWhiteSpace(Client.LicenseKey) Then
                     Response.SetError(ErrorCode.ERR_AUTH_NO_CLIENT, TXT_INACTIVE_DEVICE)
                 Else
-                    Dim clientauth As LicenseContext = New LicenseContext(Client.LicenseKey, "System")
+                    Dim clientauth As LicenseContext = New LicenseContext(Client.LicenseKey, "System", EncodedBlob)
 
                     ' The key is accepted only if it equals the station key taken from the stored
                     ' licence.
@@ -86,7 +86,7 @@ Partial Public Class CabineTRACKCoreService
                 End If
 
                 ' Raised for every outcome once the database opened, including failed sign-ins.
-                RaiseEvent ClientConnectionChanged(Client, CBool(Client.ErrCode))
+                RaiseEvent ClientConnectionChanged(Client, Not CBool(Client.ErrCode))
 
             Else
                 Response.SetError(ErrorCode.ERR_DATABASE_UNABLE_TO_CONNECT, TXT_DATABASE_UNAVAILABLE)
@@ -122,7 +122,7 @@ Partial Public Class CabineTRACKCoreService
                     Logger.Write(8, LOG_UNABLE_LOGOUT, New Object() {Client.ClientCode})
 
                 End If
-                RaiseEvent ClientConnectionChanged(Client, True)
+                RaiseEvent ClientConnectionChanged(Client, False)
             End If
         Finally
             If CliConn IsNot Nothing Then

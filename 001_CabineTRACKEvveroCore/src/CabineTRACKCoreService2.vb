@@ -85,7 +85,7 @@ Partial Public Class CabineTRACKCoreService
         Try
             Using selectCmd = cn.CreateCommand
 
-                selectCmd.CommandText = "spSelectLabelByLayoutWosPkgQtyItemIdentifier;"
+                selectCmd.CommandText = "spSelectLabelByLayoutWosPkgQtyItemIdentifier"
                 selectCmd.CommandType = CommandType.StoredProcedure
                 Try
                     Dim workOrderParam = selectCmd.Parameters.AddWithValue("@workOrder", workOrder)

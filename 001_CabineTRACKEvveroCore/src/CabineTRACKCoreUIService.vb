@@ -21,8 +21,8 @@ Public Class CabineTRACKCoreUIService : Implements ICoreUIService
     ''' instances are created.
     ''' </summary>
     Shared Sub New()
-        AddHandler CabineTRACKCoreService.StationChanged, AddressOf OnStationChanged
-        AddHandler CabineTRACKCoreService.ServiceStateChanged, AddressOf OnServiceStateChanged
+        AddHandler SystemManager.StationChanged, AddressOf OnStationChanged
+        AddHandler SystemManager.DatabaseConnectionStateChanged, AddressOf OnServiceStateChanged
     End Sub
 
     Private Shared Sub OnStationChanged(ByVal anEventType As StationEventType, ByVal anStation As StationInfo)
@@ -82,15 +82,15 @@ Public Class CabineTRACKCoreUIService : Implements ICoreUIService
     End Sub
 
     Public Function GetAllStations() As List(Of StationInfo) Implements ICoreUIService.GetAllStations
-        Return CabineTRACKCoreService.GetAllStations()
+        Return SystemManager.GetAllStations()
     End Function
 
     Public Function UpdateStationList() As Boolean Implements ICoreUIService.UpdateStationList
-        Return CabineTRACKCoreService.UpdateStationList()
+        Return SystemManager.UpdateStationList()
     End Function
 
     Public Function GetServiceStatuses() As List(Of ServiceStatus) Implements ICoreUIService.GetServiceStatuses
-        Return CabineTRACKCoreService.GetServiceStatuses()
+        Return SystemManager.GetDatabaseStatus()
     End Function
 
     Private Sub AddToCallbackList(ByVal aCallbackChannel As ICoreUIServiceEvents)

@@ -25,6 +25,8 @@ Public Class StationManager
 
     Public Event StationChanged As StationChangedDelegate
 
+    Public Shared ReadOnly Property Instance As New StationManager()
+
     Protected mShutdownInProgress As Boolean
     Protected mInitialized As Boolean = CBool(0)
     Protected mStnInfoList As New List(Of StationInfo)
@@ -116,12 +118,12 @@ Public Class StationManager
             ' always find a populated list.
             AddHandler CabineTRACKCoreService.ClientStatusUpdated, AddressOf Me.OnClientSatusUpdated
             AddHandler CabineTRACKCoreService.ClientTransactionReceived, AddressOf Me.OnClientTransactionReceived
-            AddHandler CabineTRACKCoreService.ClientConnectionChange, AddressOf Me.OnClientConnectionChange
+            AddHandler CabineTRACKCoreService.ClientConnectionChanged, AddressOf Me.OnClientConnectionChange
 
             ' AutoReset makes Elapsed repeat. Elapsed runs on a thread-pool thread, so its handler
             ' only signals the manager thread.
             mCheckForIdleStationsTimer = New System.Timers.Timer(StationUpdatePeriod)
-            mCheckForIdleStationsTimer.Enabled = CBool(0)
+            mCheckForIdleStationsTimer.Enabled = CBool(1)
             mCheckForIdleStationsTimer.AutoReset = CBool(1)
             AddHandler mCheckForIdleStationsTimer.Elapsed, AddressOf Me.OnCheckForIdleStationsTimer
 
@@ -131,13 +133,13 @@ Public Class StationManager
         Return RetVal
     End Function
 
-    Protected Sub ShutdownManager()
+    Protected Friend Sub ShutdownManager()
         mShutdownInProgress = CBool(1)
         ' Handlers are detached before the list is emptied, so no core service callback runs
         ' against stations being removed.
         RemoveHandler CabineTRACKCoreService.ClientStatusUpdated, AddressOf Me.OnClientSatusUpdated
         RemoveHandler CabineTRACKCoreService.ClientTransactionReceived, AddressOf Me.OnClientTransactionReceived
-        RemoveHandler CabineTRACKCoreService.ClientConnectionChange, AddressOf Me.OnClientConnectionChange
+        RemoveHandler CabineTRACKCoreService.ClientConnectionChanged, AddressOf Me.OnClientConnectionChange
         CloseAllStations()
         RemoveAllStations()
         Logger.WriteLog(LogLevel.Minor, "StationManager.ShutdownManager: Station Manager Shut Down.")

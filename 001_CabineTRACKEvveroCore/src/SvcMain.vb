@@ -90,7 +90,7 @@ Public Class SvcMain
     mCoreHost.Description.Behaviors.Add(New ServiceDiscoveryBehavior)
     ' Only the core host is discoverable: the behavior makes it answer WS-Discovery probes, and
     ' this UDP endpoint receives them. Both are needed. The UI host has neither.
-    mCoreHost.AddServiceEndpoint(New UdpDiscoveryEndpoint())
+    mCoreHost.Description.Endpoints.Add(New UdpDiscoveryEndpoint())
 
     ' open our service hosts so clients can connect.
     mCoreHost.Open()

@@ -185,7 +185,7 @@ Public Class SystemManager
 
 		' Subscribing before the connection tests lets any state change they raise update the
 		' shared status fields.
-		AddHandler CabineTRACKCoreService.DatabaseConnectionStateChanged, AddressOf CabineTRACK_DatabaseConnectionStateChanged
+		AddHandler CabineTRACKCoreService.StateChangedHandler, AddressOf CabineTRACK_DatabaseConnectionStateChanged
 
 		CabineTRACKCoreService.TestConnection(DatabasePaths.BuildCabineTrackConnection())
 
@@ -223,7 +223,7 @@ Public Class SystemManager
 		Dim retlist As List(Of StationInfo)
 		If Not mStnMgr Is Nothing Then
 
-			retlist = mStnMgr.GetAllStations()
+			retlist = mStnMgr.GetStationList()
 
 		Else
 			retlist = New List(Of StationInfo)
@@ -253,7 +253,7 @@ Public Class SystemManager
 		Logger.Msg(LogLevel.Debug, "{0}- Shutting down", Name)
 
 		' The station manager is shut down before its thread is stopped.
-		mStnMgr.ShutdownStnMgr()
+		mStnMgr.ShutdownManager()
 		mStnMgr.StopThreading(True)
 
 	End Sub

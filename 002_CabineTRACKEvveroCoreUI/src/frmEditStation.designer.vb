@@ -67,7 +67,7 @@ Partial Class frmEditStation
         Me.txtIPAddress.Location = New System.Drawing.Point(84, 89)
         Me.txtIPAddress.Name = "txtIPAddress"
         Me.txtIPAddress.Size = New System.Drawing.Size(192, 20)
-        Me.txtIPAddress.TabIndex = 1
+        Me.txtIPAddress.TabIndex = 2
         '
         'btnOK
         '

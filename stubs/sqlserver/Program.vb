@@ -1,0 +1,5 @@
+Module Program
+  Sub Main()
+    Console.WriteLine("x")
+  End Sub
+End Module
