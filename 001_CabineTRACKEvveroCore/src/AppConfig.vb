@@ -161,7 +161,7 @@ Public Class AppConfig
         ' path aside when the file cannot be read.
         config.ConfigurationFile = IO.Path.Combine(DatabasePaths.GetDataFolder(), "AppConfig.config")
 
-        config.PropertiesToEncrypt = "ftp_Password,smtp_Password" ' comma delimited list of Application properties that are encrypted
+        config.PropertiesToEncrypt = "" ' comma delimited list of Application properties that are encrypted: none
 
         config.EncryptionKey = "ENCRYPTION_KEY_PLACEHOLDER"
 

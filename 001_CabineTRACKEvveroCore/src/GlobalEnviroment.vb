@@ -1,4 +1,5 @@
 Imports RenleTro.Logger
+Imports Westwind.Utilities.Configuration
 
 ''' <summary>
 ''' Start-up services of the Windows service: the settings monitor and the system manager.
@@ -11,7 +12,7 @@ Friend Module GlobalEnviroment
     ''' Reloads App.Configuration whenever its settings file is written.
     ''' </summary>
     Friend Sub StartConfigurationMonitor()
-        Dim ConfigFile As String = IO.Path.Combine(Global.Core.DatabasePaths.GetDataFolder(), "AppConfig.config")
+        Dim ConfigFile As String = CType(App.Configuration.Provider, ConfigurationFileConfigurationProvider(Of AppConfig)).ConfigurationFile
         mConfigWatcher = New IO.FileSystemWatcher(IO.Path.GetDirectoryName(ConfigFile), IO.Path.GetFileName(ConfigFile))
         AddHandler mConfigWatcher.Changed, Sub(sender, e)
                                                Try
