@@ -154,7 +154,7 @@ Public Class AppConfig
             appFolderInfo = IO.Directory.CreateDirectory(DatabasePaths.GetDataFolder())
         End If
 
-        Dim config As New ConfigurationFileConfigurationProvider(Of AppConfig)()
+        Dim config As New CheckedFileProvider()
 
         config.ConfigurationSection = sectionName
         ' The settings file lives in the per-user folder from GetDataFolder. App moves this exact
@@ -168,5 +168,18 @@ Public Class AppConfig
         Return config
 
     End Function
+
+    ''' <summary>
+    ''' The file provider rewrites a file it cannot read with the defaults. This one lets the
+    ''' XML error through instead, so App can move the broken file aside first.
+    ''' </summary>
+    Private Class CheckedFileProvider
+        Inherits ConfigurationFileConfigurationProvider(Of AppConfig)
+
+        Public Overrides Function Read(config As AppConfiguration) As Boolean
+            If IO.File.Exists(ConfigurationFile) Then Call New Xml.XmlDocument().Load(ConfigurationFile)
+            Return MyBase.Read(config)
+        End Function
+    End Class
 
 End Class

@@ -15,7 +15,7 @@ Partial Public Class CabineTRACKCoreService
     Public Shared Event ClientConnectionChanged As ClientConnectionChangeDelegate
     Public Shared Event DBConnectionStateChange As ServiceStateChangedDelegate
     Private Shared PrimaryStatus As ServiceStatus = MakeStatus(TXT_DATABASE_UNABLE_TO_CONNECT, False, "")
-    Private Shared SecondaryStatus As ServiceStatus = MakeStatus(TXT_DATABASE_OK, True, "")
+    Private Shared SecondaryStatus As ServiceStatus = MakeStatus(TXT_DATABASE_OK, False, "")
 
     Public Sub New()
 
