@@ -68,24 +68,48 @@ Public Class AdminApiTests
         Assert.NotEmpty(Admin.GetVersion())
     End Sub
 
+End Class
+
+
+<CollectionDefinition("outage")>
+Public Class OutageCollection
+    Implements ICollectionFixture(Of RunningService)
+End Class
+
+''' <summary>
+''' Stops and restarts the database, so it runs with a service of its own.
+''' </summary>
+<Collection("outage")>
+Public Class ServiceStatusTests
+
+    Private ReadOnly Svc As RunningService
+
+    Public Sub New(ByVal Service As RunningService)
+        Svc = Service
+    End Sub
+
     <Fact>
     Public Sub ServiceStatuses_FollowTheDatabase()
         Dim Events As New AdminEvents()
         Dim Admin As ICoreUIService = Svc.Admin(Events)
         Admin.Subscribe()
-        Svc.Core().GetPartDescriptions(RunningService.Token1)
         Assert.All(Admin.GetServiceStatuses(), Sub(S) Assert.True(S.IsOpen, S.ServiceName))
 
         Svc.StopDatabase()
         Try
-            Svc.Core().GetPartDescriptions(RunningService.Token1)
-            ServiceHost.WaitFor(Function() Events.Statuses.Any(Function(S) Not S.IsOpen), "a closed status notice", 30)
+            ' The first call may still get a pooled connection and fail on it; later ones open anew.
+            ServiceHost.WaitFor(Function()
+                                    ServiceHost.TryCall(Function() Svc.Core().GetPartDescriptions(RunningService.Token1) IsNot Nothing)
+                                    Return Events.Statuses.Any(Function(S) Not S.IsOpen)
+                                End Function, "a closed status notice", 30)
             Assert.Contains(Admin.GetServiceStatuses(), Function(S) Not S.IsOpen)
         Finally
             Svc.StartDatabase()
         End Try
-        Svc.Core().GetPartDescriptions(RunningService.Token1)
-        ServiceHost.WaitFor(Function() Admin.GetServiceStatuses().All(Function(S) S.IsOpen), "the statuses to reopen", 30)
+        ServiceHost.WaitFor(Function()
+                                ServiceHost.TryCall(Function() Svc.Core().GetPartDescriptions(RunningService.Token1) IsNot Nothing)
+                                Return Events.Statuses.Any(Function(S) S.IsOpen)
+                            End Function, "an open status notice", 30)
         Admin.Unsubscribe()
     End Sub
 

@@ -31,7 +31,7 @@ Public Class ServiceHost
 
     Public ReadOnly Property ConnectionString As String
         Get
-            Return String.Format("Data Source=127.0.0.1,{0};Initial Catalog=Evvero_RFID;User ID={1};Password={2};Pooling=false", Port, User, Password)
+            Return String.Format("Data Source=127.0.0.1,{0};Initial Catalog=Evvero_RFID;User ID={1};Password={2};Pooling=false;Enlist=false", Port, User, Password)
         End Get
     End Property
 

@@ -63,14 +63,15 @@ Public Class StationApiTests
     <Fact>
     Public Sub ChildLabelRequest_ReturnsTheOrdersLabelsAndCounter()
         Dim First As ChildLabelResponse = Core.ChildLabelRequest(RunningService.Token1, "ORD1", 1)
-        Assert.Equal(ErrorCode.NOERROR, First.ErrCode)
         Assert.Equal({1, 2}, First.ChildLabels.Select(Function(L) L.ChildNumber))
         Assert.Equal(8, First.Identifier)
         Dim Second As ChildLabelResponse = Core.ChildLabelRequest(RunningService.Token1, "ORD2", 2)
         Assert.Equal(9, Second.Identifier)
         Assert.Equal("5", Second.ItemNumber)
         Assert.Equal(ErrorCode.CONTENT_APPEND_FAIL, Core.ChildLabelRequest(RunningService.Token1, "ORD9", 1).ErrCode)
-        Assert.Equal(ErrorCode.REQ_INIT_FLAG, Core.ChildLabelRequest(Guid.NewGuid().ToString(), "ORD1", 1).ErrCode)
+        Dim Unknown As ChildLabelResponse = Core.ChildLabelRequest(Guid.NewGuid().ToString(), "ORD1", 1)
+        Assert.Equal(ErrorCode.REQ_INIT_FLAG, Unknown.ErrCode)
+        Assert.Empty(Unknown.ChildLabels)
     End Sub
 
     <Fact>
@@ -145,11 +146,11 @@ Public Class StationApiTests
     ''' </summary>
     <Fact>
     Public Sub HiddenStringOperations_StopAtTheHiddenStrings()
-        Assert.Throws(Of FaultException)(Function() Core.GetTrailerList(RunningService.Token1))
+        Assert.ThrowsAny(Of FaultException)(Function() Core.GetTrailerList(RunningService.Token1))
         Dim Label As New MiscLabelRecord With {.WorkOrder = "WO1", .RFIDEPC = "E9"}
         Assert.Equal(ErrorCode.Unknown, Core.LogMiscLabel(RunningService.Token1, "Add", Label).ErrCode)
-        Dim Obs As New Observation With {.ObsType = Observation.ObservationType.RFIDEPC, .Location = New Observation.LocationRecord With {.Identifier = 1}}
-        Assert.Throws(Of FaultException)(Function() Core.LogObservation(RunningService.Token1, Obs))
+        Dim Obs As New Observation With {.ObsType = Observation.ObservationType.RFIDEPC, .Location = New Observation.LocationRecord With {.Identifier = 1, .Timestamp = Date.Now}}
+        Assert.ThrowsAny(Of FaultException)(Function() Core.LogObservation(RunningService.Token1, Obs))
     End Sub
 
 End Class

@@ -187,6 +187,8 @@ Partial Public Class CabineTRACKCoreService
     Friend Shared Function TryOpenConnection(ByVal SqlConn As SqlClient.SqlConnection,
                                              Optional ByRef ErrMsg As String = "") As Boolean
         TryOpenConnection = False
+        ' Read before Open: an opened connection leaves the password out of its string.
+        Dim ConnInstance As String = SqlConn.ConnectionString
 
         Try
             SqlConn.Open()
@@ -204,7 +206,6 @@ Partial Public Class CabineTRACKCoreService
         ' configured MessageStoreCS and NotifyStoreCS. Any other string, such as one passed to
         ' TestConnection, opens or fails without touching either status. This runs after both
         ' success and failure, so every open attempt on a store refreshes its status.
-        Dim ConnInstance As String = SqlConn.ConnectionString
         If ConnInstance = App.Configuration.MessageStoreCS Then
             SetStatus(PrimaryStatus, TryOpenConnection, ErrMsg)
         ElseIf ConnInstance = App.Configuration.NotifyStoreCS Then

@@ -12,6 +12,12 @@ Public Class CabineTRACKCoreUIService : Implements ICoreUIService
     ''' changed under SyncLock on this list.
     ''' </summary>
     Private Shared ReadOnly CallbackList As List(Of ICoreUIServiceEvents) = New List(Of ICoreUIServiceEvents)()
+    ''' <summary>
+    ''' The channel this session subscribed. Mono hands out a new callback proxy on every call, so
+    ''' Unsubscribe removes the one Subscribe added. Channels are told apart by reference: Mono
+    ''' forwards Equals on a proxy to its channel.
+    ''' </summary>
+    Private mSubscribedChannel As ICoreUIServiceEvents
     Public Sub New()
 
     End Sub
@@ -74,11 +80,12 @@ Public Class CabineTRACKCoreUIService : Implements ICoreUIService
 
     Public Sub Subscribe() Implements ICoreUIService.Subscribe
         ' Only a duplex channel has a callback channel to return here.
-        AddToCallbackList(OperationContext.Current.GetCallbackChannel(Of ICoreUIServiceEvents))
+        mSubscribedChannel = OperationContext.Current.GetCallbackChannel(Of ICoreUIServiceEvents)
+        AddToCallbackList(mSubscribedChannel)
     End Sub
 
     Public Sub Unsubscribe() Implements ICoreUIService.Unsubscribe
-        RemoveFromCallbackList(OperationContext.Current.GetCallbackChannel(Of ICoreUIServiceEvents))
+        RemoveFromCallbackList(If(mSubscribedChannel, OperationContext.Current.GetCallbackChannel(Of ICoreUIServiceEvents)))
     End Sub
 
     Public Function GetAllStations() As List(Of StationInfo) Implements ICoreUIService.GetAllStations
@@ -96,7 +103,7 @@ Public Class CabineTRACKCoreUIService : Implements ICoreUIService
     Private Sub AddToCallbackList(ByVal aCallbackChannel As ICoreUIServiceEvents)
         SyncLock CallbackList
             ' A missing channel is ignored, and a channel that subscribes again is kept only once.
-            If aCallbackChannel IsNot Nothing AndAlso Not CallbackList.Contains(aCallbackChannel) Then
+            If aCallbackChannel IsNot Nothing AndAlso Not CallbackList.Any(Function(Cb) Cb Is aCallbackChannel) Then
                 CallbackList.Add(aCallbackChannel)
             End If
         End SyncLock
@@ -105,9 +112,9 @@ Public Class CabineTRACKCoreUIService : Implements ICoreUIService
     Private Shared Sub RemoveFromCallbackList(ByVal aCallbackChannel As ICoreUIServiceEvents)
         SyncLock CallbackList
             Try
-                ' List.Remove returns False instead of throwing when the channel is absent, so
-                ' removing a client twice is harmless.
-                CallbackList.Remove(aCallbackChannel)
+                ' Removing a channel that is absent changes nothing, so removing a client twice is
+                ' harmless.
+                CallbackList.RemoveAll(Function(Cb) Cb Is aCallbackChannel)
             Catch Ex As Exception
                 Logger.Log(LogLevel.Error, "Error encountered removing a client from the list of callback clients. Likely the callback channel has died or was already removed earlier. " & Ex.Message)
             End Try

@@ -23,7 +23,9 @@ Namespace RenleTro
 
         Public Shared Sub Log(ByVal Level As LogLevel, ByVal Format As String, ByVal ParamArray Args() As Object)
             Dim Text As String = Format
-            If Args IsNot Nothing AndAlso Args.Length > 0 Then
+            If Args IsNot Nothing AndAlso Args.Length > 0 AndAlso Not Format.Contains("{") Then
+                Text = (Format & " " & String.Join(" ", Args)).Trim()
+            ElseIf Args IsNot Nothing AndAlso Args.Length > 0 Then
                 Try
                     Text = String.Format(Format, Args)
                 Catch ex As FormatException

@@ -81,8 +81,9 @@ Public Class Engine
                     RunScript(stmt, c)
                     tw.W.Write(CByte(&H79)) : tw.W.Write(0)
                     For i = 2 To ps.Count - 1
+                        Dim pn = ps(i).Name
                         If ps(i).IsOutput Then
-                            Dim dc = decls.FirstOrDefault(Function(x) String.Equals(x.Name, ps(i).Name, StringComparison.OrdinalIgnoreCase))
+                            Dim dc = decls.FirstOrDefault(Function(x) String.Equals(x.Name, pn, StringComparison.OrdinalIgnoreCase))
                             Dim k = If(KindOf(If(dc IsNot Nothing, dc.TypeName, ps(i).TypeName)), "NV")
                             tw.RetValue(i, ps(i).Name, k, c.Vars(ps(i).Name))
                         End If
@@ -90,7 +91,8 @@ Public Class Engine
                 Else
                     Dim pc = CallProc(c, name, ps)
                     tw.W.Write(CByte(&H79)) : tw.W.Write(pc.Ret)
-                    For Each p In ps
+                    For Each p0 In ps
+                        Dim p = p0
                         If p.IsOutput Then
                             Dim dc = pc.Decls.FirstOrDefault(Function(x) String.Equals(x.Name, p.Name, StringComparison.OrdinalIgnoreCase))
                             If dc Is Nothing AndAlso p.Name = "" AndAlso p.Ordinal < pc.Decls.Count Then dc = pc.Decls(p.Ordinal)
@@ -140,6 +142,8 @@ Public Class Engine
         Dim s = st.Trim()
         If s = "" Then Return
         Dim m As Match
+        m = Regex.Match(s, "^(SET\s+[^@][^\r\n]*)\r?\n(.*)$", RO)
+        If m.Success Then ExecStmt(c, m.Groups(1).Value) : ExecStmt(c, m.Groups(2).Value) : Return
         m = Regex.Match(s, "^SET\s+NOCOUNT\s+(ON|OFF)", RO)
         If m.Success Then c.NoCount = m.Groups(1).Value.ToUpper() = "ON" : Return
         m = Regex.Match(s, "^SET\s+(@\w+)\s*=\s*(.*)$", RO)
@@ -174,7 +178,6 @@ Public Class Engine
         If Regex.IsMatch(s, "^(SELECT|WITH)\b", RO) Then
             Dim n = Query(c, s)
             c.RowCount = n
-            tok = tok
             c.T.Done(tok, 1 Or If(c.NoCount, 0, &H10), &HC1, n)
             Return
         End If

@@ -219,11 +219,21 @@ Public Class Conn
     End Function
 
     Function ReadMsg(ByRef type As Integer) As Byte()
-        Dim ms As New MemoryStream()
+        Dim ms As New MemoryStream(), first = True
         Do
             Dim h = ReadFull(8)
             If h Is Nothing Then Return Nothing
             type = h(0)
+            If first AndAlso (h(1) And &H18) <> 0 AndAlso inTx Then
+                inTx = False
+                SyncLock Eng.Lk
+                    Try
+                        Eng.NonQ("ROLLBACK")
+                    Catch
+                    End Try
+                End SyncLock
+            End If
+            first = False
             Dim len = h(2) * 256 + h(3)
             If len > 8 Then
                 Dim d = ReadFull(len - 8)
