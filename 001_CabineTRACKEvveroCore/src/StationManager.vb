@@ -172,6 +172,7 @@ Public Class StationManager
                     For Each StnMaster As StationMaster In StnMasterList
                         Dim StnInfo As StationInfo = New StationInfo(StnMaster)
                         mStnInfoList.Add(StnInfo)
+                        Logger.WriteLog(LogLevel.Minor, "StationManager.InitializeAllStations: Loaded {0}", New Object() {StnMaster.Name})
                         RaiseEvent StationChanged(StationEventType.AddedStationEvent, StnInfo)
                     Next
                     '
