@@ -62,8 +62,6 @@ Namespace RenleTro.CabineTRACK.Evvero
 
         Public Enum FilterValues
             SetAll = 0
-            Part = 1
-            Label = 2
         End Enum
 
         Public Sub New(ByVal Filter As FilterValues, ByVal PartsItemType As Short, ByVal PartsID As Short, ByVal WorkOrder As String,
@@ -91,7 +89,6 @@ Namespace RenleTro.CabineTRACK.Mouser
         Inherits RFID.EPCglobal.Epc128
 
         Public Enum FilterValues
-            All = 0
             Trailer = 3
         End Enum
 

@@ -13,7 +13,6 @@ Namespace RenleTro
     Public Class LicenseContext
 
         Public ReadOnly Property StationKey As String
-        Public ReadOnly Property IsValid As Boolean
 
         Public Sub New(ByVal License As String, ByVal Product As String, ByVal PublicKeyBlob As String)
             Try
@@ -28,7 +27,6 @@ Namespace RenleTro
                 Dim Fields() As String = Encoding.UTF8.GetString(Data).Split(";"c)
                 If Fields.Length < 2 OrElse Fields(0) <> Product OrElse String.IsNullOrEmpty(Fields(1)) Then Return
                 _StationKey = Fields(1)
-                _IsValid = True
             Catch ex As Exception
                 Logger.Log(Logger.LogLevel.Warn, "Licence not readable: {0}", ex.Message)
             End Try

@@ -76,8 +76,9 @@ Namespace RenleTro.Threading
         End Sub
 
         Public Shared Sub WriteToEventLog(ByVal Level As LogLevel, ByVal Format As String, ByVal ParamArray Args() As Object)
-            Logger.Log(Level, Format & " " & String.Join(" ", Args))
-            If mEventLogger IsNot Nothing Then mEventLogger.Write(Level, Format & " " & String.Join(" ", Args))
+            Dim Message As String = Format & " " & String.Join(" ", Args)
+            Logger.Log(Level, Message)
+            If mEventLogger IsNot Nothing Then mEventLogger.Write(Level, Message)
         End Sub
 
     End Class
