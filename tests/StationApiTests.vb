@@ -63,6 +63,7 @@ Public Class StationApiTests
     <Fact>
     Public Sub ChildLabelRequest_ReturnsTheOrdersLabelsAndCounter()
         Dim First As ChildLabelResponse = Core.ChildLabelRequest(RunningService.Token1, "ORD1", 1)
+        Assert.Equal(ErrorCode.NOERROR, First.ErrCode)
         Assert.Equal({1, 2}, First.ChildLabels.Select(Function(L) L.ChildNumber))
         Assert.Equal(8, First.Identifier)
         Dim Second As ChildLabelResponse = Core.ChildLabelRequest(RunningService.Token1, "ORD2", 2)
@@ -129,9 +130,29 @@ Public Class StationApiTests
 
     <Fact>
     Public Sub SetStationStatus_BringsTheStationOnLine()
-        Assert.Equal(ErrorCode.REQ_INIT_FLAG, Core.SetStationStatus(RunningService.Token1, New StationStatus With {.IsRunning = True}).ErrCode)
+        Assert.Equal(ErrorCode.NOERROR, Core.SetStationStatus(RunningService.Token1, New StationStatus With {.IsRunning = True}).ErrCode)
         RunningService.WaitFor(Function() Svc.Station("Bay_01").StnStatus.IsOnLine, "Bay_01 on-line", 10)
         Assert.True(Svc.Station("Bay_01").StnStatus.IsRunning)
+        Assert.Equal(ErrorCode.REQ_INIT_FLAG, Core.SetStationStatus(Guid.NewGuid().ToString(), New StationStatus With {.IsRunning = True}).ErrCode)
+    End Sub
+
+    ''' <summary>
+    ''' A refused licence still connects the station it names. The manager's timer (every 50 s)
+    ''' marks a connected station off-line after 45 s without a transaction.
+    ''' </summary>
+    <Fact>
+    Public Sub IdleStation_IsMarkedOffLineByTheStationManager()
+        Core.AuthenticateStation("KEY-01")
+        Core.SetStationStatus(RunningService.Token1, New StationStatus With {.IsRunning = True})
+        RunningService.WaitFor(Function() Svc.Station("Bay_01").StnStatus.IsOnLine, "Bay_01 on-line", 10)
+        Dim Events As New AdminEvents()
+        Dim Admin As ICoreUIService = Svc.Admin(Events)
+        Admin.Subscribe()
+        RunningService.WaitFor(Function() Events.Stations.Any(Function(E) E.Item1 = StationEventType.OnLineChangedEvent AndAlso
+                                                                          E.Item2.StnMaster.Name = "Bay_01" AndAlso Not E.Item2.StnStatus.IsOnLine),
+                               "Bay_01 off-line", 120)
+        Assert.False(Svc.Station("Bay_01").StnStatus.IsOnLine)
+        Admin.Unsubscribe()
     End Sub
 
     <Fact>

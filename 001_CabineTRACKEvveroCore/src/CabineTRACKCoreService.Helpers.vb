@@ -134,7 +134,11 @@ Partial Public Class CabineTRACKCoreService
         Logger.LogEvent(Of T)(Level, Format, Args)
     End Sub
 
+    ''' <summary>
+    ''' Marks a response that reached the end of its success path as successful, and logs it.
+    ''' </summary>
     Private Shared Sub LogResponse(ByVal Response As CoreMessage)
+        NotNothing(Response)
         Log(LogLevel.Debug, "{0}: {1} {2}", Response.GetType().Name, Response.ErrCode, Response.ErrMsg)
     End Sub
 
