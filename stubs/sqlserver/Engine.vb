@@ -303,7 +303,7 @@ Public Class Engine
 
     Shared Function Translate(sql As String) As String
         Dim q = Regex.Replace(sql, "\[?\b(dbo|cabinetrack)\b\]?\s*\.\s*", "", RegexOptions.IgnoreCase)
-        q = Regex.Replace(q, "\bN'", "'")
+        q = Regex.Replace(q, "\bN('(?:[^']|'')*')|('(?:[^']|'')*')", "$1$2")
         q = Regex.Replace(q, "\bISNULL\s*\(", "IFNULL(", RegexOptions.IgnoreCase)
         q = Regex.Replace(q, "\bGETDATE\s*\(\s*\)", "(strftime('%Y-%m-%d %H:%M:%f','now','localtime'))", RegexOptions.IgnoreCase)
         q = Regex.Replace(q, "\bSCOPE_IDENTITY\s*\(\s*\)|@@IDENTITY\b", "last_insert_rowid()", RegexOptions.IgnoreCase)
