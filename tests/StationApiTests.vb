@@ -73,6 +73,7 @@ Public Class StationApiTests
         Dim Unknown As ChildLabelResponse = Core.ChildLabelRequest(Guid.NewGuid().ToString(), "ORD1", 1)
         Assert.Equal(ErrorCode.REQ_INIT_FLAG, Unknown.ErrCode)
         Assert.Empty(Unknown.ChildLabels)
+        Assert.Equal(ErrorCode.ERR_AUTH_STATION_DISABLED, Core.ChildLabelRequest(RunningService.Token3, "ORD1", 1).ErrCode)
     End Sub
 
     <Fact>

@@ -138,7 +138,7 @@ Partial Public Class CabineTRACKCoreService
     ''' Marks a response that reached the end of its success path as successful, and logs it.
     ''' </summary>
     Private Shared Sub LogResponse(ByVal Response As CoreMessage)
-        NotNothing(Response)
+        If Response.ErrCode = ErrorCode.REQ_INIT_FLAG Then NotNothing(Response)
         Log(LogLevel.Debug, "{0}: {1} {2}", Response.GetType().Name, Response.ErrCode, Response.ErrMsg)
     End Sub
 
