@@ -135,7 +135,7 @@ Partial Public Class CabineTRACKCoreService
     End Sub
 
     ''' <summary>
-    ''' Marks a response that reached the end of its success path as successful, and logs it.
+    ''' Marks a response that no path has given an error as successful, and logs it.
     ''' </summary>
     Private Shared Sub LogResponse(ByVal Response As CoreMessage)
         If Response.ErrCode = ErrorCode.REQ_INIT_FLAG Then NotNothing(Response)
