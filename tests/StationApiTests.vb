@@ -165,6 +165,8 @@ Public Class StationApiTests
 
     ''' <summary>
     ''' These pass through the hidden string and constant tables, which this build does not hold.
+    ''' LogObservation gets there once its type's own step has succeeded (a close runs the two
+    ''' tracking procedures); a label whose child is unknown stops before it.
     ''' </summary>
     <Fact>
     Public Sub HiddenStringOperations_StopAtTheHiddenStrings()
@@ -173,6 +175,13 @@ Public Class StationApiTests
         Assert.Equal(ErrorCode.Unknown, Core.LogMiscLabel(RunningService.Token1, "Add", Label).ErrCode)
         Dim Obs As New Observation With {.ObsType = Observation.ObservationType.RFIDEPC, .Location = New Observation.LocationRecord With {.Identifier = 1, .Timestamp = Date.Now}}
         Assert.ThrowsAny(Of FaultException)(Function() Core.LogObservation(RunningService.Token1, Obs))
+        Dim Close As New Observation With {.ObsType = Observation.ObservationType.Close, .FoundUser = "E1", .OurUser = "Bay_01", .SerializedTID = "T1"}
+        Assert.ThrowsAny(Of FaultException)(Function() Core.LogObservation(RunningService.Token1, Close))
+        Dim UnknownChild As New Observation With {.ObsType = Observation.ObservationType.RFIDLabel, .Payload = "404;1;1", .Code1 = "1"}
+        Assert.Equal(ErrorCode.SQL_EXEC_FAIL, Core.LogObservation(RunningService.Token1, UnknownChild).ErrCode)
+        Dim Stranger As String = Guid.NewGuid().ToString()
+        Assert.Equal(ErrorCode.REQ_INIT_FLAG, Core.LogObservation(Stranger, Obs).ErrCode)
+        Assert.DoesNotContain(Stranger, Svc.Log())
     End Sub
 
 End Class

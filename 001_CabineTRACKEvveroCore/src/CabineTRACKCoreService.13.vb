@@ -48,7 +48,7 @@ Partial Public Class CabineTRACKCoreService
 	''' Saves one observation. Its details come from Reading if present, else from Measurement,
 	''' else all are null.
 	''' </summary>
-	Private Function WriteObservation(command As SqlCommand, detailLog As Observation, errorMessage As String) As Boolean
+	Private Function WriteObservation(command As SqlCommand, detailLog As Observation, ByRef errorMessage As String) As Boolean
 		Dim success As Boolean = ConstantLookup.GetValue(2964) <> 0
 
 		Try

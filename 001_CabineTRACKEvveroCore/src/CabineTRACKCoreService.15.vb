@@ -118,7 +118,7 @@ Partial Public Class CabineTRACKCoreService
                 End If
             End Using
         Catch ex As Exception
-            success = True
+            success = False
 
             LogError(LogLevel.Error, KindredStrings.GET_MISC_LABEL_COUNT_FAIL_RESPONSE, ex.Message)
         End Try

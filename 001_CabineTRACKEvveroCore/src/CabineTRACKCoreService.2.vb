@@ -58,6 +58,7 @@ Partial Public Class CabineTRACKCoreService
 #End Region
             Else
                 resp.SetError(ErrorCode.SQL_CONN_FAIL, "Unable to open database connection")
+                ok = False
                 GoTo finishme
             End If
         End Using
@@ -74,6 +75,7 @@ finishme:
                                           resp.Identifier, resp.ItemNumber)
                 Else
                     resp.SetError(ErrorCode.SQL_CONN_FAIL, "Unable to connect to the label database")
+                    ok = False
                 End If
             End Using
             If Not ok Then
@@ -90,7 +92,7 @@ finishme:
         End If
         req_start.Stop()
 
-        Call EventInsert(LogLevel.Info, "ChildLabelRequest [TrackingID] = {0}, [ElapsedMs] = {1}", remote_addr, OrderNumber, ProductionNumber.ToString(), req_start.ElapsedMilliseconds.ToString())
+        Call EventInsert(LogLevel.Info, "ChildLabelRequest [TrackingID] = {0}, [OrderNumber] = {1}, [ProductionNumber] = {2}, [ElapsedMs] = {3}", remote_addr, OrderNumber, ProductionNumber.ToString(), req_start.ElapsedMilliseconds.ToString())
 
         Return resp
     End Function
@@ -157,7 +159,7 @@ finishme:
 
                             Dim errMsg2 As String = ""
                             If TryOpenConnection(sql_conn2, errMsg2) Then
-                                If (LoadChildLabel(sql_conn2, CoreRequest.DeserializeCTypeSON(CoreRequest.ParseCTypeSON(Obs)), CInt(Obs.Code1), childRecord)) Then
+                                If (LoadChildLabel(sql_conn2, CoreRequest.DeserializeCTypeSON(CoreRequest.ParseCTypeSON(Obs)), CInt(Obs.Code1), childRecord)) AndAlso childRecord IsNot Nothing Then
                                     'good to go
                                 Else
                                     'the child was not found.
@@ -166,8 +168,10 @@ finishme:
                                 End If
                             Else
                                 resp.SetError(ErrorCode.SQL_CONN_FAIL, "Unable to connect to the label database")
+                                ok = False
                             End If
                         End Using
+                        If Not ok Then Exit Select
                         childRecord.RFIDEPC = ParseObsPayloadToEPC(Obs)
                         childRecord.ChildNumber = ParseCTypeSONChildCount(CoreRequest.ParseCTypeSON(Obs))
                         childRecord.Quantity = ParseCTypeSONQty(CoreRequest.ParseCTypeSON(Obs))
@@ -206,7 +210,7 @@ finishme:
                         Call LogResponse(resp)
                     Catch ex As Exception
                         'Log an error that the commits did not complete
-                        Call EventInsert(LogLevel.Error, "Unable to commit Transaction Log", ex.Message)
+                        Call EventInsert(LogLevel.Error, "Unable to commit Transaction Log: {0}", ex.Message)
                         Try
                             ' ok is cleared before the rollback so the request stays failed even
                             ' if the rollback throws.
@@ -235,7 +239,7 @@ prefinish:
 
         req_start.Stop()
 
-        Call EventInsert(LogLevel.Info, "LogObservation [TrackingID] = {0}, [AuthToken] = {1}, [ElapsedMs] = {2}", Date.Now().ToString(), AuthToken, remote_addr, req_start.ElapsedMilliseconds.ToString())
+        Call EventInsert(LogLevel.Info, "LogObservation [TrackingID] = {0}, [AuthToken] = {1}, [ElapsedMs] = {2}", remote_addr, MaskKey(AuthToken), req_start.ElapsedMilliseconds.ToString())
 
         ' CurrentTime is set on every path, including failures, so clients always get the server
         ' time back.

@@ -160,10 +160,13 @@ Partial Public Class CabineTRACKCoreService
 
 
       cmd.CommandText = "cabinetrack.MakeTrackingCategory1"
+      cmd.CommandType = CommandType.StoredProcedure
       Dim Login As SqlParameter = cmd.Parameters.AddWithValue("@UserID", Obs.FoundUser)
       Dim OurUser As SqlParameter = cmd.Parameters.AddWithValue("@OurUser", Obs.OurUser)
 
       Dim RetVal As Object = cmd.ExecuteScalar
+      ' The shared command goes back to text for the statements that follow.
+      cmd.CommandType = CommandType.Text
       ' If no row comes back, Code1 is false and the second procedure records the observation.
       If RetVal Is Nothing Then
         Obs.Code1 = False
@@ -187,6 +190,7 @@ Partial Public Class CabineTRACKCoreService
 
 
       cmd.CommandText = "cabinetrack.MakeTrackingCategory2"
+      cmd.CommandType = CommandType.StoredProcedure
       Dim TimeParam As SqlParameter = cmd.Parameters.AddWithValue("@Time", Now)
       Dim Login As SqlParameter = cmd.Parameters.AddWithValue("@UserID", Obs.FoundUser)
       cmd.Parameters.AddWithValue("@OurUser", Obs.OurUser)
@@ -197,6 +201,7 @@ Partial Public Class CabineTRACKCoreService
       ' Success requires exactly one affected row. Any other count, including -1 when row counts
       ' are suppressed, is a failure.
       Ret = cmd.ExecuteNonQuery = 1
+      cmd.CommandType = CommandType.Text
     Catch ex As Exception
       Ret = False
       LogThis(LogLevel.Exception, "", Obs, ex)

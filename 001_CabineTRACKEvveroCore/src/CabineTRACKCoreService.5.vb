@@ -222,6 +222,7 @@ Partial Public Class CabineTRACKCoreService
 
         Catch ex As Exception
             Logger.Log(LogLevel.Exception, My.Resources.EX_CORESERVICE_CREATECOMPONENTRECEIVING, ex)
+            lTestMode = False
         End Try
 
         Return lTestMode
@@ -346,9 +347,6 @@ Partial Public Class CabineTRACKCoreService
                 cmd.CommandText = My.Resources.ReceiveComponent
                 variance.appendParameter(cmd, "ArrivalCodeIdentifier", arrivalCodeIdentifier)
                 variance.appendParameter(cmd, "ComponentReceivingItemId", componentReceivingItemId)
-
-                cmd.ExecuteNonQuery()
-
 
                 'variance is that this method should return 
                 '0 for success rather than number of records modified

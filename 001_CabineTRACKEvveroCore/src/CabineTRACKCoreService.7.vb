@@ -17,7 +17,7 @@ Partial Public Class CabineTRACKCoreService
 
     ''' <summary>
     ''' Writes one label record through a stored procedure; failures are logged, never rethrown. The
-    ''' return value is the looked-up initial value on every path.
+    ''' return value is the looked-up initial value, or False once a failure is caught.
     ''' </summary>
     Private Function InsertMiscLabelRecord(command As SqlClient.SqlCommand, labelSource As String,
                                            record As MiscLabelRecord) As Boolean
@@ -49,6 +49,7 @@ Partial Public Class CabineTRACKCoreService
                         .ExecuteNonQuery()
 
                     Catch ex As Exception
+                        result = False
                         LogEvent(Of CabineTRACKCoreService)(CType(ConstantLookup.GetValue(1784), Logger.LogLevel), StringTable.GetString(13432), ex.Message)
                     End Try
 
@@ -56,6 +57,7 @@ Partial Public Class CabineTRACKCoreService
             End Using
 
         Catch ex As Exception
+            result = False
             LogEvent(Of CabineTRACKCoreService)(CType(ConstantLookup.GetValue(1796), Logger.LogLevel), StringTable.GetString(13586), ex.Message)
         End Try
 

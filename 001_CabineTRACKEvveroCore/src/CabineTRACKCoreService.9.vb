@@ -42,7 +42,7 @@ Partial Public Class CabineTRACKCoreService
             For Each rcd As RenleTro.CabineTRACK.Evvero.TrailerDetailRecord In fil.TrailerItems
 
               strTable &= String.Format(
-                "INSERT INTO {10} " &
+                "INSERT INTO " & TRAILERITEMS & " " &
                 "([Load_Id], " &
                 " [Trailer_Id], " &
                 " [Identifier], " &

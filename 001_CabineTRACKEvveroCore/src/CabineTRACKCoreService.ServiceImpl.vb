@@ -43,7 +43,7 @@ Partial Public Class CabineTRACKCoreService
                             If r.Trailers.Count >= 1 Then
                                 r.Success()
                             Else
-                                r.SetError(ErrorCode.PartDefinitionsRetrievedFailureDueToNoDefs, My.Resources.PartDefinitionUpdate_RecordsNotFound)
+                                r.SetError(ErrorCode.NoRecordsReturned, My.Resources.PartDefinitionUpdate_RecordsNotFound)
                             End If
                         Else
                             r.SetError(ErrorCode.TrailersRetrieveFromStagingFailure, My.Resources.TrailersRetrieveFromStagingFailure)
@@ -197,6 +197,8 @@ Partial Public Class CabineTRACKCoreService
                     End If
                 End If
 
+            Else
+                r.SetError(ErrorCode.DatastoreAccessFailure, My.Resources.DatastoreAccessFailure)
             End If
         End Using
 
@@ -240,12 +242,15 @@ Partial Public Class CabineTRACKCoreService
                                     Else
                                         r.Success()
                                     End If
+                                Else
+                                    r.SetError(ErrorCode.DatastoreAccessFailure, My.Resources.DatastoreAccessFailure)
                                 End If
                             Catch ex As Exception
                                 ' Only failures inside the second connection are caught here. The
-                                ' exception message is logged at Error level, and r keeps whatever
-                                ' code it already held.
+                                ' exception message is logged at Error level, and r reports the
+                                ' retrieval failure.
                                 LogMethodSuccess(LogLevel.Error, My.Resources.GetMiscLabelDataException, ex.Message)
+                                r.SetError(ErrorCode.MiscLabelRetrieveFailure, My.Resources.MiscLabelRetrieveFailure)
                             End Try
                         End Using
 
@@ -253,6 +258,8 @@ Partial Public Class CabineTRACKCoreService
 
                 End If
 
+            Else
+                r.SetError(ErrorCode.DatastoreAccessFailure, My.Resources.DatastoreAccessFailure)
             End If
 
         End Using
@@ -295,6 +302,8 @@ Partial Public Class CabineTRACKCoreService
                         End If
                     End If
                 End If
+            Else
+                r.SetError(ErrorCode.DatastoreAccessFailure, My.Resources.DatastoreAccessFailure)
             End If
 
         End Using

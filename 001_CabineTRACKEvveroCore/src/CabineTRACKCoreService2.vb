@@ -57,6 +57,7 @@ Partial Public Class CabineTRACKCoreService
                             result.Add(singleResult)
 
                         End While
+                        LoadLabelRecords = True
 
                     End Using
                 Catch ex As Exception

@@ -55,7 +55,9 @@ Public Class StationManager
     ''' </summary>
     Public Function GetStationList() As List(Of StationInfo)
         Dim StnList = New List(Of StationInfo)
-        StnList.AddRange(mStnInfoList)
+        SyncLock mStnInfoList
+            StnList.AddRange(mStnInfoList)
+        End SyncLock
         Return StnList
     End Function
 
