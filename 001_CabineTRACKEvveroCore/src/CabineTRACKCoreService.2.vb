@@ -79,7 +79,8 @@ finishme:
                 End If
             End Using
             If Not ok Then
-                resp.SetError(ErrorCode.SQL_EXEC_FAIL, "Unable to log child labels")
+                ' A label database that did not open keeps its SQL_CONN_FAIL.
+                If (resp.ErrCode <> ErrorCode.SQL_CONN_FAIL) Then resp.SetError(ErrorCode.SQL_EXEC_FAIL, "Unable to log child labels")
             Else
                 ' An identifier equal to ErrorCode.NOERROR is treated as no counter found. The
                 ' request then reports CONTENT_APPEND_FAIL even though the lookup itself ran.
