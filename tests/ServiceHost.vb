@@ -38,7 +38,7 @@ Public Class ServiceHost
     Public Sub StartDatabase()
         Dim Dll As String = Path.Combine(Root, "stubs", "sqlserver", "bin", "Release", "net10.0", "SqlServerStub.dll")
         mDatabase = Start("dotnet", String.Format("""{0}"" {1} {2} {3} ""{4}"" ""{5}""", Dll, Port, User, Password,
-                                                  Path.Combine(Folder, "Evvero_RFID.sqlite"), Path.Combine(Root, "001_CabineTRACKEvveroCore", "sql", "Evvero_RFID.sql")),
+                                                  Path.Combine(Folder, "Evvero_RFID.sqlite"), Path.Combine(Root, "CabineTRACKEvveroCore", "sql", "Evvero_RFID.sql")),
                           Path.Combine(Folder, "sqlserver.log"))
         WaitFor(Function() CanConnect(), "the SQL Server stand-in")
     End Sub
@@ -60,7 +60,7 @@ Public Class ServiceHost
     End Sub
 
     Public Sub StartService()
-        Dim Bin As String = Path.Combine(Root, "001_CabineTRACKEvveroCore", "src", "bin", "Debug", "net48")
+        Dim Bin As String = Path.Combine(Root, "CabineTRACKEvveroCore", "src", "bin", "Debug", "net48")
         mService = Start("mono-service", String.Format("--no-daemon -l:""{0}"" -d:""{1}"" CabineTRACKEvveroCore.exe", Path.Combine(Folder, "service.lock"), Bin), ServiceLog)
         WaitFor(Function() TryCall(Function() Core().GetVersion() <> ""), "the service")
     End Sub
