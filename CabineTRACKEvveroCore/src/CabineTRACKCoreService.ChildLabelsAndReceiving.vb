@@ -17,7 +17,7 @@ Partial Public Class CabineTRACKCoreService
     Private Function LoadChildLabelsByOrder(conn As SqlClient.SqlConnection, partlabelIdentifier As String, componentReceivingTableId As Integer,
                                              ByRef alabels As List(Of ChildLabelRecord)) As Boolean
 
-        Dim lTestMode As Boolean = (1 = 1)
+        Dim lTestMode As Boolean = True
 
         'Initialize the Return Table
         alabels = New List(Of ChildLabelRecord)
@@ -48,7 +48,7 @@ Partial Public Class CabineTRACKCoreService
 
                     End While
 
-                    lTestMode = (1 = 1)
+                    lTestMode = True
                 End Using
 
             End Using
@@ -145,7 +145,7 @@ Partial Public Class CabineTRACKCoreService
 
         ' The item number defaults to the text "0" rather than Nothing, so callers always get
         ' a string, even when no row is returned.
-        out_itemNumber = CStr(0)
+        out_itemNumber = "0"
 
         Try
 
@@ -202,7 +202,7 @@ Partial Public Class CabineTRACKCoreService
 
         Dim lQuery As String = My.Resources.InsertComponentReceiving
 
-        Dim lTestMode As Boolean = (1 = 1)
+        Dim lTestMode As Boolean = True
 
         Try
 
@@ -216,7 +216,7 @@ Partial Public Class CabineTRACKCoreService
 
                 cmd.ExecuteNonQuery()
 
-                lTestMode = (1 = 1)
+                lTestMode = True
 
             End Using
 
@@ -236,7 +236,7 @@ Partial Public Class CabineTRACKCoreService
     ''' <returns>boolean value indicating whether part label was successfully received</returns>
     Private Function ReceiveComponents(conn As SqlClient.SqlConnection, partlabelIdentifier As String, packingSlipNumber As String, effectiveDateUTC As DateTime, IsManualReceive As Boolean, ByRef out_componentReceivingItemId As Integer, ByRef out_preferredBinIdentifier As String) As Boolean
 
-        Dim lTestMode As Boolean = (1 = 1)
+        Dim lTestMode As Boolean = True
 
         ' Both outputs are reset before the Try, so a failed call reports id 0 and no
         ' preferred bin.
@@ -272,7 +272,7 @@ Partial Public Class CabineTRACKCoreService
 
             End Using
 
-            lTestMode = (1 = 1)
+            lTestMode = True
 
         Catch ex As Exception
             Logger.Log(LogLevel.Exception, My.Resources.SE_ALERT_CORESERVICE_RECEIVECOMPONENTS, ex)
@@ -289,7 +289,7 @@ Partial Public Class CabineTRACKCoreService
     ''' </summary>
     Private Function SaveReceiveReferenceNumbers(conn As SqlClient.SqlConnection, componentReceivingItemId As Integer, purchaseOrderNumber As String, invoiceReferenceNumber As String) As Boolean
 
-        Dim lTestMode As Boolean = (1 = 1)
+        Dim lTestMode As Boolean = True
 
         Try
 

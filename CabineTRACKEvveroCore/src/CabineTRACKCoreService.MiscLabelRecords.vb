@@ -90,12 +90,10 @@ Partial Public Class CabineTRACKCoreService
                 selectCmd.CommandType = CommandType.StoredProcedure
                 Try
                     Dim workOrderParam = selectCmd.Parameters.AddWithValue("@workOrder", workOrder)
-                    ' Boxing keeps the runtime type, so AddWithValue infers Int here and
-                    ' SmallInt for the Short itemNumber.
-                    Dim packageParam = selectCmd.Parameters.AddWithValue("@packageNumber", CType(packageNumber, Object))
-                    Dim quantityParam = selectCmd.Parameters.AddWithValue("@quantity", CType(quantity, Object))
-                    selectCmd.Parameters.AddWithValue("@itemNumber", CType(itemNumber, Object))
-                    Dim identifierParam = selectCmd.Parameters.AddWithValue("@identifier", CType(identifier, Object))
+                    Dim packageParam = selectCmd.Parameters.AddWithValue("@packageNumber", packageNumber)
+                    Dim quantityParam = selectCmd.Parameters.AddWithValue("@quantity", quantity)
+                    selectCmd.Parameters.AddWithValue("@itemNumber", itemNumber)
+                    Dim identifierParam = selectCmd.Parameters.AddWithValue("@identifier", identifier)
 
                     Using reader = selectCmd.ExecuteReader()
                         While reader.Read()

@@ -28,9 +28,7 @@ Partial Public Class CabineTRACKCoreService
 			command.Parameters.Clear()
 			command.CommandText = StringTable.GetString(22268)
 			command.Parameters.Add(sqlParameter(StringTable.GetString(22126), detail.RecordId))
-			' CLng throws when the tag UID does not fit in a Long; the Catch below turns that
-			' into an error message and a log entry instead of letting it reach the caller.
-			command.Parameters.Add(sqlParameter(StringTable.GetString(21251), CLng(detail.RFIDUID)))
+			command.Parameters.Add(sqlParameter(StringTable.GetString(21251), detail.RFIDUID))
 			success = If(command.ExecuteNonQuery() < ConstantLookup.GetValue(2944), 1, 0) = ConstantLookup.GetValue(2948)
 		Catch ex As Exception
 			errorMessage = ex.Message

@@ -88,9 +88,7 @@ Partial Public Class CabineTRACKCoreService
             command.Parameters.Add(CreateNewParameter(SQL.TrailerDetail.parameterBackOrderReason, trailerDetail.BackOrderReason, 512, True))
             command.Parameters.Add(CreateNewParameter(SQL.TrailerDetail.parameterUserId, trailerDetail.UserId, 128, True))
             command.Parameters.Add(CreateNewParameter(SQL.TrailerDetail.parameterUserId2, trailerDetail.UserId2, 128, True))
-            ' A value that cannot convert to Long throws here. Release builds catch that and
-            ' report failure rather than sending the row.
-            command.Parameters.Add(CreateNewParameter(SQL.TrailerDetail.parameterRFIDUID, CLng(trailerDetail.RFIDUID)))
+            command.Parameters.Add(CreateNewParameter(SQL.TrailerDetail.parameterRFIDUID, trailerDetail.RFIDUID))
             ' SqlClient binds parameters by name, so putting the record id last does not change
             ' how it is matched.
             command.Parameters.Add(CreateNewParameter(SQL.TrailerDetail.parameterRecordId, trailerDetail.RecordId))

@@ -28,13 +28,13 @@ Public Class StationManager
     Public Shared ReadOnly Property Instance As New StationManager()
 
     Protected mShutdownInProgress As Boolean
-    Protected mInitialized As Boolean = CBool(0)
+    Protected mInitialized As Boolean = False
     Protected mStnInfoList As New List(Of StationInfo)
     ''' <summary>
     ''' Manual-reset, so several Set calls before the thread wakes collapse into one reload.
     ''' </summary>
-    Protected mUpdateStationList As New ManualResetEvent(CBool(0))
-    Protected mCheckForIdleStationsEvent As New ManualResetEvent(CBool(0))
+    Protected mUpdateStationList As New ManualResetEvent(False)
+    Protected mCheckForIdleStationsEvent As New ManualResetEvent(False)
     Protected mCheckForIdleStationsTimer As System.Timers.Timer
 
     Public Overrides ReadOnly Property Name As String
@@ -66,20 +66,20 @@ Public Class StationManager
     End Sub
 
     Protected Overrides Sub ThreadMain()
-        Dim ExitThread As Boolean = CBool(0)
+        Dim ExitThread As Boolean = False
 
         ' Retries initialization every 2 s until it succeeds or shutdown is signalled. If shutdown
         ' wins, the main loop is skipped but ShutdownManager still runs.
-        Do While (mInitialized = CBool(0)) And (ExitThread = CBool(0))
+        Do While (Not mInitialized) And (Not ExitThread)
             mInitialized = InitManager()
-            If mInitialized = CBool(0) Then
+            If Not mInitialized Then
                 ' The shutdown wait doubles as the retry delay and ends it early on shutdown.
-                If mShutdownEvent.WaitOne(CInt(2000), CBool(0)) Then ExitThread = CBool(1)
+                If mShutdownEvent.WaitOne(2000, False) Then ExitThread = True
             End If
         Loop
 
         ' The upper bound is 2, so this holds three handles.
-        Dim WaitHandles(CInt(2)) As WaitHandle
+        Dim WaitHandles(2) As WaitHandle
         WaitHandles(0) = mUpdateStationList
         WaitHandles(1) = mCheckForIdleStationsEvent
         WaitHandles(2) = mShutdownEvent
@@ -87,17 +87,17 @@ Public Class StationManager
         Do Until ExitThread
             ' Polled in fixed priority order: reload, then idle check, then shutdown. A pending
             ' reload is always handled before shutdown is seen.
-            If mUpdateStationList.WaitOne(CInt(0), CBool(0)) Then
+            If mUpdateStationList.WaitOne(0, False) Then
                 ' Reset before reloading, so a Set that arrives during the reload triggers another
                 ' pass instead of being lost.
                 mUpdateStationList.Reset()
                 ResetAllStations()
-            ElseIf mCheckForIdleStationsEvent.WaitOne(CInt(0), CBool(0)) Then
+            ElseIf mCheckForIdleStationsEvent.WaitOne(0, False) Then
                 mCheckForIdleStationsEvent.Reset()
                 CheckForIdleStations()
             Else
-                If mShutdownEvent.WaitOne(CInt(0), CBool(0)) Then
-                    ExitThread = CBool(1)
+                If mShutdownEvent.WaitOne(0, False) Then
+                    ExitThread = True
                     Exit Do
                 End If
                 ' The index WaitAny returns is ignored; the loop re-polls in the order above.
@@ -109,12 +109,12 @@ Public Class StationManager
     End Sub
 
     Protected Function InitManager() As Boolean
-        Dim RetVal As Boolean = CBool(1)
+        Dim RetVal As Boolean = True
 
         Logger.WriteLog(LogLevel.Minor, "StationManager.InitManager: Initializing Station Manager ...")
 
-        If InitializeAllStations() = CBool(0) Then
-            RetVal = CBool(0)
+        If Not InitializeAllStations() Then
+            RetVal = False
         Else
             ' Core service handlers are attached only after the initial load succeeds, so updates
             ' always find a populated list.
@@ -125,18 +125,18 @@ Public Class StationManager
             ' AutoReset makes Elapsed repeat. Elapsed runs on a thread-pool thread, so its handler
             ' only signals the manager thread.
             mCheckForIdleStationsTimer = New System.Timers.Timer(StationUpdatePeriod)
-            mCheckForIdleStationsTimer.Enabled = CBool(1)
-            mCheckForIdleStationsTimer.AutoReset = CBool(1)
+            mCheckForIdleStationsTimer.Enabled = True
+            mCheckForIdleStationsTimer.AutoReset = True
             AddHandler mCheckForIdleStationsTimer.Elapsed, AddressOf Me.OnCheckForIdleStationsTimer
 
-            RetVal = CBool(1)
+            RetVal = True
         End If
 
         Return RetVal
     End Function
 
     Protected Friend Sub ShutdownManager()
-        mShutdownInProgress = CBool(1)
+        mShutdownInProgress = True
         ' Handlers are detached before the list is emptied, so no core service callback runs
         ' against stations being removed.
         RemoveHandler CabineTRACKCoreService.ClientStatusUpdated, AddressOf Me.OnClientSatusUpdated
@@ -148,7 +148,7 @@ Public Class StationManager
     End Sub
 
     Protected Function InitializeAllStations() As Boolean
-        Dim RetVal As Boolean = CBool(0)
+        Dim RetVal As Boolean = False
 
         Try
             ' Both commands must succeed before stations are loaded; otherwise InitManager
@@ -180,14 +180,14 @@ Public Class StationManager
                     '
                     ' Everything is perfect, so lets just report that.
                     '
-                    RetVal = CBool(1)
+                    RetVal = True
                 Else
-                    RetVal = CBool(0)
+                    RetVal = False
                 End If
             End If
         Catch ex As Exception
             Logger.WriteLog(LogLevel.Exception, "StationManager.InitializeAllStations: Exception {0}", New Object() {ex})
-            RetVal = CBool(0)
+            RetVal = False
         End Try
 
         Return RetVal
@@ -204,7 +204,7 @@ Public Class StationManager
                 '
                 Dim RemoveList As New List(Of StationInfo)
                 For Each StnInfo As StationInfo In mStnInfoList
-                    Dim FoundStation As Boolean = CBool(0)
+                    Dim FoundStation As Boolean = False
                     For Each StnMaster As StationMaster In StnMasterList
                         ' Stations are matched by Name only; with duplicate names the first match
                         ' wins.
@@ -224,13 +224,13 @@ Public Class StationManager
                                 RaiseEvent StationChanged(StationEventType.UpdatedStationEvent, StnInfo)
                             End If
                             RaiseEvent StationChanged(StationEventType.ResetedStationEvent, StnInfo)
-                            FoundStation = CBool(1)
+                            FoundStation = True
                             Exit For
                         End If
                     Next
                     ' Removal is deferred because changing mStnInfoList inside its own For Each
                     ' would throw.
-                    If FoundStation = CBool(0) Then RemoveList.Add(StnInfo)
+                    If Not FoundStation Then RemoveList.Add(StnInfo)
                 Next
                 '
                 ' Remove Stations no longer found in CTEvvero Database
@@ -243,16 +243,16 @@ Public Class StationManager
                 ' Add Stations found in the Evvero Database, but not currently in the manager.
                 '
                 For Each StnMaster As StationMaster In StnMasterList
-                    Dim FoundStation As Boolean = CBool(0)
+                    Dim FoundStation As Boolean = False
                     ' Compares against the list after removals, so only names absent from memory
                     ' are added.
                     For Each StnInfo As StationInfo In mStnInfoList
                         If StnMaster.Name = StnInfo.StnMaster.Name Then
-                            FoundStation = CBool(1)
+                            FoundStation = True
                             Exit For
                         End If
                     Next
-                    If FoundStation = CBool(0) Then
+                    If Not FoundStation Then
                         Dim StnInfo As New StationInfo(StnMaster)
                         mStnInfoList.Add(StnInfo)
                         RaiseEvent StationChanged(StationEventType.AddedStationEvent, StnInfo)
@@ -282,8 +282,8 @@ Public Class StationManager
         SyncLock mStnInfoList
             Do While mStnInfoList.Count > 0
                 ' Raised before RemoveAt, so listeners still see the station in the list.
-                RaiseEvent StationChanged(StationEventType.RemovedStationEvent, mStnInfoList(CInt(0)))
-                mStnInfoList.RemoveAt(CInt(0))
+                RaiseEvent StationChanged(StationEventType.RemovedStationEvent, mStnInfoList(0))
+                mStnInfoList.RemoveAt(0)
             Loop
         End SyncLock
     End Sub
@@ -337,10 +337,10 @@ Public Class StationManager
     End Function
 
     Protected Sub OnStationStatusEvent(StnStatusEvent As StationStatusEvent)
-        If StnStatusEvent Is Nothing = CBool(0) Then
+        If StnStatusEvent IsNot Nothing Then
             Try
                 Dim StnInfo As StationInfo = LookupStationByName(StnStatusEvent.StnMaster.Name)
-                If StnInfo Is Nothing = CBool(0) Then
+                If StnInfo IsNot Nothing Then
                     ' The cached status is replaced by the event's new status.
                     StnInfo.StnStatus = StnStatusEvent.NewStatus
                     LogStationStatusEvent(StnStatusEvent)
@@ -372,7 +372,7 @@ Public Class StationManager
                             ' fields are kept.
                             Dim NewStatus As StationStatus = New StationStatus
                             NewStatus.Update(StnInfo.StnStatus)
-                            NewStatus.IsOnLine = CBool(0)
+                            NewStatus.IsOnLine = False
                             ' Runs while holding the list lock. The nested LookupStationByName
                             ' locks again on the same thread, which Monitor allows.
                             OnStationStatusUpdate(StnInfo, NewStatus)
@@ -417,7 +417,7 @@ Public Class StationManager
     End Sub
 
     Protected Sub OnStationStatusUpdate(StnInfo As StationInfo, NewStnStatus As StationStatus)
-        If NewStnStatus Is Nothing = CBool(0) Then
+        If NewStnStatus IsNot Nothing Then
             ' Built while StnInfo.StnStatus still holds the previous values; the Update below then
             ' overwrites the cache.
             Dim StnStatusEvent As StationStatusEvent = New StationStatusEvent(StnInfo.StnMaster, StnInfo.StnStatus, NewStnStatus)
@@ -439,7 +439,7 @@ Public Class StationManager
         Dim StnInfo As StationInfo = LookupStationByName(StnMaster.Name)
         ' A name not in the list is not added here; it schedules a full reload on the manager
         ' thread.
-        If StnInfo Is Nothing = CBool(0) Then
+        If StnInfo IsNot Nothing Then
             ' Here we have most likely connected to host, or re-connected.  In either case,
             ' the Evvero Core will now send a status update for any existing station that
             ' already has a connected connection to the Evvero Core.  The StnMaster has
@@ -456,7 +456,7 @@ Public Class StationManager
             '
             ' Now, update all information related to Station Status.
             '
-            StnStatus.IsOnLine = CBool(1)
+            StnStatus.IsOnLine = True
             ' IsOnLine is set on the caller's status object before it is merged.
             OnStationStatusUpdate(StnInfo, StnStatus)
         Else
@@ -466,7 +466,7 @@ Public Class StationManager
 
     Private Sub OnClientTransactionReceived(StnMaster As StationMaster, ClntTransaction As String)
         Dim StnInfo As StationInfo = LookupStationByName(StnMaster.Name)
-        If StnInfo Is Nothing = CBool(0) Then
+        If StnInfo IsNot Nothing Then
             StnInfo.ResetProductPtr(ClntTransaction)
             StnInfo.StnMaster = StnMaster
         Else
@@ -476,7 +476,7 @@ Public Class StationManager
 
     Private Sub OnClientConnectionChange(StnMaster As StationMaster, IsOnLine As Boolean)
         Dim StnInfo As StationInfo = LookupStationByName(StnMaster.Name)
-        If StnInfo Is Nothing = CBool(0) Then
+        If StnInfo IsNot Nothing Then
             StnInfo.StnMaster = StnMaster
             If IsOnLine Then StnInfo.BringLineOnLine() Else StnInfo.BringLineOffLine()
             RaiseEvent StationChanged(StationEventType.ConnectedEvent, StnInfo)
@@ -494,7 +494,7 @@ Public Class StationManager
 
     Private Sub OnStationMasterReset(StnMaster As StationMaster)
         Dim StnInfo As StationInfo = LookupStationByName(StnMaster.Name)
-        If StnInfo Is Nothing = CBool(0) Then
+        If StnInfo IsNot Nothing Then
             StnInfo.StnMaster = StnMaster
             StnInfo.ResetProductPtr(String.Format(My.Resources.OnGApexStationReset_Format, StnMaster.Name))
             RaiseEvent StationChanged(StationEventType.UpdatedStationEvent, StnInfo)
