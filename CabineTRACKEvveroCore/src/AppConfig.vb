@@ -146,12 +146,10 @@ Public Class AppConfig
     ''' </summary>
     Protected Overrides Function OnCreateDefaultProvider(sectionName As String, configData As Object) As IConfigurationProvider
         'If the following directory does not exist create it
-        Dim appFolderInfo As IO.DirectoryInfo
-
         ' The folder must exist before the provider can write AppConfig.config into it.
         ' CreateDirectory also creates a missing company-level parent folder.
         If Not IO.Directory.Exists(DatabasePaths.GetDataFolder()) Then
-            appFolderInfo = IO.Directory.CreateDirectory(DatabasePaths.GetDataFolder())
+            IO.Directory.CreateDirectory(DatabasePaths.GetDataFolder())
         End If
 
         Dim config As New CheckedFileProvider()

@@ -91,7 +91,7 @@ Partial Public Class CabineTRACKCoreService
                 Try
                     ' AddWithValue infers the SQL type from the .NET value, so a String is
                     ' sent as NVarChar.
-                    Dim identifierParameter As SqlParameter = cmd.Parameters.AddWithValue("@Identifier", partlabelIdentifier)
+                    cmd.Parameters.AddWithValue("@Identifier", partlabelIdentifier)
 
                     'Execute Reader
                     Using lReader As SqlDataReader = cmd.ExecuteReader
@@ -158,8 +158,8 @@ Partial Public Class CabineTRACKCoreService
 
                 Try
                     cmd.Parameters.AddWithValue("@Identifier", partlabelIdentifier)
-                    Dim tableIdParameter As SqlParameter = cmd.Parameters.AddWithValue("@ComponentReceivingTableId", componentReceivingTableId)
-                    Dim counterParameter As SqlParameter = cmd.Parameters.Add("@Counter", SqlDbType.Int)
+                    cmd.Parameters.AddWithValue("@ComponentReceivingTableId", componentReceivingTableId)
+                    cmd.Parameters.Add("@Counter", SqlDbType.Int)
                     ' The direction has to be set before ExecuteReader runs; otherwise the
                     ' procedure's counter is not passed back.
                     cmd.Parameters("@Counter").Direction = ParameterDirection.Output
@@ -200,15 +200,13 @@ Partial Public Class CabineTRACKCoreService
     ''' </summary>
     Private Function CreateComponentReceivingItem(conn As SqlClient.SqlConnection, partlabelIdentifier As String, packingSlipNumber As String, effectiveDate As DateTime, Optional preferredBinIdentifier As String = Nothing) As Boolean
 
-        Dim lQuery As String = My.Resources.InsertComponentReceiving
-
         Dim lTestMode As Boolean = True
 
         Try
 
             Using cmd As SqlCommand = conn.CreateCommand
                 'Setup command
-                cmd.CommandText = lQuery
+                cmd.CommandText = My.Resources.InsertComponentReceiving
                 variance.appendParameter(cmd, "Identifier", SqlDbType.VarChar, partlabelIdentifier)
                 variance.appendParameter(cmd, "PackingSlipNumber", SqlDbType.VarChar, packingSlipNumber)
                 variance.appendParameter(cmd, "ArrivedDate", effectiveDate)

@@ -24,7 +24,7 @@ Partial Public Class CabineTRACKCoreService
                     cmd.Parameters.AddWithValue("@USUSN_ItemNo", USUSN_ItemNo)
                     cmd.Parameters.AddWithValue("@OrderQuantity", OrderQuantity)
 
-                    Dim rv As SqlClient.SqlParameter = cmd.Parameters.Add("@ReturnValue", SqlDbType.Int)
+                    cmd.Parameters.Add("@ReturnValue", SqlDbType.Int)
                     cmd.Parameters.Item("@ReturnValue").Direction = ParameterDirection.ReturnValue
 
                     Using dr As SqlClient.SqlDataReader = cmd.ExecuteReader

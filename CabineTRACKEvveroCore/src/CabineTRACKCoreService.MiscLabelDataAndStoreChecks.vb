@@ -29,13 +29,13 @@ Partial Public Class CabineTRACKCoreService
                 ' This inner handler logs query and reading failures. The outer handler logs
                 ' failures raised while creating the command.
                 Try
-                    Dim itemCodeParameter As SqlParameter = command.Parameters.AddWithValue(KindredStrings.ID_PARAM, itemCode)
+                    command.Parameters.AddWithValue(KindredStrings.ID_PARAM, itemCode)
 
-                    Dim completedByUnixTimeParameter As SqlParameter = command.Parameters.AddWithValue(KindredStrings.COMPLETED_BY_UNIX_TIME_PARAM, completedByUnixTime)
+                    command.Parameters.AddWithValue(KindredStrings.COMPLETED_BY_UNIX_TIME_PARAM, completedByUnixTime)
 
                     command.Parameters.AddWithValue(KindredStrings.COMPLETED_BY_DATE_ZONE2_PARAM, completedByDateZone2)
 
-                    Dim stationMasterIdParameter As SqlParameter = command.Parameters.Add(KindredStrings.STATION_MASTER_ID_PARAM, SqlDbType.Int)
+                    command.Parameters.Add(KindredStrings.STATION_MASTER_ID_PARAM, SqlDbType.Int)
                     command.Parameters(KindredStrings.STATION_MASTER_ID_PARAM).Direction = ParameterDirection.Output
 
                     Using reader As SqlDataReader = command.ExecuteReader
@@ -101,9 +101,9 @@ Partial Public Class CabineTRACKCoreService
                 command.CommandText = KindredStrings.SQL_CLIENT_LIB & ".usp_GetMiscLabelCount"
                 command.CommandType = CommandType.StoredProcedure
 
-                Dim itemCodeParameter As SqlParameter = command.Parameters.AddWithValue(KindredStrings.ITEM_CODE_PARAM, itemCode)
+                command.Parameters.AddWithValue(KindredStrings.ITEM_CODE_PARAM, itemCode)
 
-                Dim misclabelBarcodeParameter As SqlParameter = command.Parameters.AddWithValue(KindredStrings.MISC_LABEL_BARCODE_PARAM, miscLabelBarcode)
+                command.Parameters.AddWithValue(KindredStrings.MISC_LABEL_BARCODE_PARAM, miscLabelBarcode)
 
                 labelCount = command.ExecuteScalar
 
@@ -162,7 +162,7 @@ Partial Public Class CabineTRACKCoreService
                 Dim errorMessage As String = ""
                 If TryOpenConnection(connection, errorMessage) Then
                     Using command As SqlCommand = New SqlCommand(KindredStrings.EXECUTE_COMMAND_WITH_RESULT_SQL, connection)
-                        Dim rowsAffected As Integer = command.ExecuteNonQuery
+                        command.ExecuteNonQuery()
                         success = True
                     End Using
                 End If

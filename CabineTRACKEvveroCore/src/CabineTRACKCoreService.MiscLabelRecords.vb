@@ -35,7 +35,7 @@ Partial Public Class CabineTRACKCoreService
                 Try
                     ' The layout name is bound as a parameter rather than joined into the SQL
                     ' text.
-                    Dim idParam = selectCmd.Parameters.AddWithValue("@layoutName", layoutName)
+                    selectCmd.Parameters.AddWithValue("@layoutName", layoutName)
                     Using reader = selectCmd.ExecuteReader()
                         While reader.Read()
                             singleResult = New MiscLabelRecord()
@@ -89,11 +89,11 @@ Partial Public Class CabineTRACKCoreService
                 selectCmd.CommandText = "spSelectLabelByLayoutWosPkgQtyItemIdentifier"
                 selectCmd.CommandType = CommandType.StoredProcedure
                 Try
-                    Dim workOrderParam = selectCmd.Parameters.AddWithValue("@workOrder", workOrder)
-                    Dim packageParam = selectCmd.Parameters.AddWithValue("@packageNumber", packageNumber)
-                    Dim quantityParam = selectCmd.Parameters.AddWithValue("@quantity", quantity)
+                    selectCmd.Parameters.AddWithValue("@workOrder", workOrder)
+                    selectCmd.Parameters.AddWithValue("@packageNumber", packageNumber)
+                    selectCmd.Parameters.AddWithValue("@quantity", quantity)
                     selectCmd.Parameters.AddWithValue("@itemNumber", itemNumber)
-                    Dim identifierParam = selectCmd.Parameters.AddWithValue("@identifier", identifier)
+                    selectCmd.Parameters.AddWithValue("@identifier", identifier)
 
                     Using reader = selectCmd.ExecuteReader()
                         While reader.Read()

@@ -161,7 +161,7 @@ Partial Public Class CabineTRACKCoreService
 
       cmd.CommandText = "cabinetrack.MakeTrackingCategory1"
       cmd.CommandType = CommandType.StoredProcedure
-      Dim Login As SqlParameter = cmd.Parameters.AddWithValue("@UserID", Obs.FoundUser)
+      cmd.Parameters.AddWithValue("@UserID", Obs.FoundUser)
       Dim OurUser As SqlParameter = cmd.Parameters.AddWithValue("@OurUser", Obs.OurUser)
 
       Dim RetVal As Object = cmd.ExecuteScalar
@@ -191,12 +191,12 @@ Partial Public Class CabineTRACKCoreService
 
       cmd.CommandText = "cabinetrack.MakeTrackingCategory2"
       cmd.CommandType = CommandType.StoredProcedure
-      Dim TimeParam As SqlParameter = cmd.Parameters.AddWithValue("@Time", Now)
-      Dim Login As SqlParameter = cmd.Parameters.AddWithValue("@UserID", Obs.FoundUser)
+      cmd.Parameters.AddWithValue("@Time", Now)
+      cmd.Parameters.AddWithValue("@UserID", Obs.FoundUser)
       cmd.Parameters.AddWithValue("@OurUser", Obs.OurUser)
 
-      Dim p0 As SqlParameter = cmd.Parameters.AddWithValue("@TID", Obs.SerializedTID)
-      Dim p1 As SqlParameter = cmd.Parameters.AddWithValue("@Code1", False)
+      cmd.Parameters.AddWithValue("@TID", Obs.SerializedTID)
+      cmd.Parameters.AddWithValue("@Code1", False)
 
       ' Success requires exactly one affected row. Any other count, including -1 when row counts
       ' are suppressed, is a failure.

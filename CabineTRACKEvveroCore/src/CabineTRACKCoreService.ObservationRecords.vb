@@ -30,8 +30,8 @@ Partial Public Class CabineTRACKCoreService
             dbConn.Parameters.Clear()
             dbConn.CommandText = Config.ObservationInsertSQL
 
-            Dim timestampParameter As SqlClient.SqlParameter = dbConn.Parameters.AddWithValue(Config.ParamNameObservationTime, observation.Timestamp)
-            Dim identifierParameter As SqlClient.SqlParameter = dbConn.Parameters.AddWithValue(Config.ParamNameID, observation.Identifier)
+            dbConn.Parameters.AddWithValue(Config.ParamNameObservationTime, observation.Timestamp)
+            dbConn.Parameters.AddWithValue(Config.ParamNameID, observation.Identifier)
             dbConn.Parameters.AddWithValue(Config.ParamNameRFIDEPC, observation.RFIDEPC)
 
             ' Zero rows or more than one row both count as failure, and neither case is logged.
@@ -65,10 +65,10 @@ Partial Public Class CabineTRACKCoreService
             If observation.Location IsNot Nothing Then
 
                 dbConn.Parameters.Add(CreateParameter(Config.ParamNameLocationName, observation.Location.Name))
-                Dim locationIdParameter As SqlClient.SqlParameter = dbConn.Parameters.Add(CreateParameter(Config.ParamNameLocationID, observation.Location.Identifier))
-                Dim widthParameter As SqlClient.SqlParameter = dbConn.Parameters.Add(CreateParameter(Config.ParamNameComponentWidth, observation.ComponentWidth))
+                dbConn.Parameters.Add(CreateParameter(Config.ParamNameLocationID, observation.Location.Identifier))
+                dbConn.Parameters.Add(CreateParameter(Config.ParamNameComponentWidth, observation.ComponentWidth))
                 dbConn.Parameters.Add(CreateParameter(Config.ParamNameComponentHeight, observation.ComponentHeight))
-                Dim recordsParameter As SqlClient.SqlParameter = dbConn.Parameters.Add(CreateParameter(Config.ParamNameLocationRecords, observation.Location.Records, Config.DefaultParameterSize, True))
+                dbConn.Parameters.Add(CreateParameter(Config.ParamNameLocationRecords, observation.Location.Records, Config.DefaultParameterSize, True))
                 dbConn.Parameters.Add(CreateParameter(Config.ParamNameLocationTimestamp, observation.Location.Timestamp))
                 dbConn.Parameters.Add(CreateParameter(Config.PAramNameQuantity, observation.Location.Quantity))
                 dbConn.Parameters.Add(CreateParameter(Config.ParamNameLocationDescription, observation.Location.Description))
@@ -116,16 +116,16 @@ Partial Public Class CabineTRACKCoreService
             dbConn.Parameters.Clear()
             dbConn.CommandText = Config.ObservationRecordInsertSQL
 
-            Dim orderNumberParameter As SqlClient.SqlParameter = dbConn.Parameters.AddWithValue(Config.ParamNameOrderNumber, takeawayItem.OrderNumber)
-            Dim childNumberParameter As SqlClient.SqlParameter = dbConn.Parameters.AddWithValue(Config.ParamNameChildNumber, takeawayItem.ChildNumber)
-            Dim quantityParameter As SqlClient.SqlParameter = dbConn.Parameters.AddWithValue(Config.PAramNameQuantity, takeawayItem.Quantity)
-            Dim itemNumberParameter As SqlClient.SqlParameter = dbConn.Parameters.AddWithValue(Config.ParamNameItemNumber, takeawayItem.ItemNumber)
+            dbConn.Parameters.AddWithValue(Config.ParamNameOrderNumber, takeawayItem.OrderNumber)
+            dbConn.Parameters.AddWithValue(Config.ParamNameChildNumber, takeawayItem.ChildNumber)
+            dbConn.Parameters.AddWithValue(Config.PAramNameQuantity, takeawayItem.Quantity)
+            dbConn.Parameters.AddWithValue(Config.ParamNameItemNumber, takeawayItem.ItemNumber)
             dbConn.Parameters.AddWithValue(Config.ParamNameLabel, takeawayItem.Identifier)
-            Dim epcParameter As SqlClient.SqlParameter = dbConn.Parameters.AddWithValue(Config.ParamNameRFIDEPC, takeawayItem.RFIDEPC)
-            Dim createTimeParameter As SqlClient.SqlParameter = dbConn.Parameters.AddWithValue(Config.ParamNameTimestamp, takeawayItem.CreateTime)
-            Dim plantItemParameter As SqlClient.SqlParameter = dbConn.Parameters.Add(CreateParameter(Config.ParamNamePlantItemName, takeawayItem.PlantItemName, Config.DefaultParameterSize, True))
-            Dim productionNumberParameter As SqlClient.SqlParameter = dbConn.Parameters.Add(CreateParameter(Config.ParamNameProductionNumber, takeawayItem.ProductionNumber))
-            Dim orderQuantityParameter As SqlClient.SqlParameter = dbConn.Parameters.Add(CreateParameter(Config.ParamNameOrderQuantity, takeawayItem.OrderQuantity))
+            dbConn.Parameters.AddWithValue(Config.ParamNameRFIDEPC, takeawayItem.RFIDEPC)
+            dbConn.Parameters.AddWithValue(Config.ParamNameTimestamp, takeawayItem.CreateTime)
+            dbConn.Parameters.Add(CreateParameter(Config.ParamNamePlantItemName, takeawayItem.PlantItemName, Config.DefaultParameterSize, True))
+            dbConn.Parameters.Add(CreateParameter(Config.ParamNameProductionNumber, takeawayItem.ProductionNumber))
+            dbConn.Parameters.Add(CreateParameter(Config.ParamNameOrderQuantity, takeawayItem.OrderQuantity))
             dbConn.Parameters.Add(CreateParameter(Config.ParamNameUnitOfMeasure, takeawayItem.UnitOfMeasure, Config.DefaultParameterSize, True))
             result = (dbConn.ExecuteNonQuery() = 1)
 

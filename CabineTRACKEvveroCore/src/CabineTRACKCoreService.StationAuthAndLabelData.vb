@@ -23,7 +23,7 @@ Partial Public Class CabineTRACKCoreService
                 sqlDataAdapter1.CommandText = "SELECT StationMaster.StationId FROM StationMaster WHERE StationMaster.AuthToken = @AuthToken AND StationMaster.AuthTimestamp < @AuthTimestamp AND StationMaster.Name = @StationName"
                 ' This binds the UtcNow just set above, so only rows with an older timestamp can
                 ' match.
-                Dim timestampParam As SqlParameter = sqlDataAdapter1.Parameters.AddWithValue("@AuthTimestamp", st_obj.AuthTimestamp)
+                sqlDataAdapter1.Parameters.AddWithValue("@AuthTimestamp", st_obj.AuthTimestamp)
                 sqlDataAdapter1.Parameters.AddWithValue("@AuthToken", If(authToken, ""))
                 sqlDataAdapter1.Parameters.AddWithValue("@StationName", st_obj.Name)
                 ' Returns True only when the first column of the first row equals 1.
@@ -43,10 +43,10 @@ Partial Public Class CabineTRACKCoreService
             Using sqlDataAdapter1 As SqlCommand = sqlCnx.CreateCommand()
                 sqlDataAdapter1.CommandText = "UpdateLineServer_by_AuthID_AuthToken"
                 sqlDataAdapter1.CommandType = CommandType.StoredProcedure
-                Dim authIdParam As SqlParameter = sqlDataAdapter1.Parameters.AddWithValue("@AuthId", st_obj.AuthId)
-                Dim authTokenParam As SqlParameter = sqlDataAdapter1.Parameters.AddWithValue("@AuthToken", st_obj.AuthToken)
-                Dim timestampParam As SqlParameter = sqlDataAdapter1.Parameters.AddWithValue("@AuthTimestamp", st_obj.AuthTimestamp)
-                Dim nameParam As SqlParameter = sqlDataAdapter1.Parameters.AddWithValue("@StationName", st_obj.Name)
+                sqlDataAdapter1.Parameters.AddWithValue("@AuthId", st_obj.AuthId)
+                sqlDataAdapter1.Parameters.AddWithValue("@AuthToken", st_obj.AuthToken)
+                sqlDataAdapter1.Parameters.AddWithValue("@AuthTimestamp", st_obj.AuthTimestamp)
+                sqlDataAdapter1.Parameters.AddWithValue("@StationName", st_obj.Name)
                 ' Returns True only when the first column of the first row equals 1.
                 ret = (sqlDataAdapter1.ExecuteScalar() = 1)
             End Using
@@ -72,7 +72,7 @@ Partial Public Class CabineTRACKCoreService
                 ' Read errors are logged here and leave the result False. The outer handler covers
                 ' failures in creating the command.
                 Try
-                    Dim argumentParameter1 As SqlParameter = sqlDataAdapter1.Parameters.AddWithValue("@ItemCode", itemcode)
+                    sqlDataAdapter1.Parameters.AddWithValue("@ItemCode", itemcode)
                     sqlDataAdapter1.Parameters.Add("@ReturnValue", SqlDbType.Int)
                     sqlDataAdapter1.Parameters("@ReturnValue").Direction = ParameterDirection.ReturnValue
                     Using reader As SqlDataReader = sqlDataAdapter1.ExecuteReader()

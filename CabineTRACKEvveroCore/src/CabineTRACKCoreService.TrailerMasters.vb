@@ -83,8 +83,8 @@ Partial Public Class CabineTRACKCoreService
                 SqlCmd.CommandText = CMD_GET_TRAILER_MASTERS_FROM_DATE
 
                 'Parameters:
-                Dim FilterParam As SqlParameter = SqlCmd.Parameters.Add(New SqlParameter(PARAM_FILTER, Filter))
-                Dim LastRefreshParam As SqlParameter = SqlCmd.Parameters.Add(New SqlParameter(PARAM_LAST_REFRESH, LastRefresh))
+                SqlCmd.Parameters.Add(New SqlParameter(PARAM_FILTER, Filter))
+                SqlCmd.Parameters.Add(New SqlParameter(PARAM_LAST_REFRESH, LastRefresh))
 
                 Using Reader As SqlDataReader = SqlCmd.ExecuteReader
 

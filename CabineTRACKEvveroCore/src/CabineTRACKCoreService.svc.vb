@@ -32,10 +32,10 @@ Partial Public Class CabineTRACKCoreService
 				cmd.CommandText = String.Concat(App.Configuration.StoredProcedurePrefix, "trailerLoadDetailList")
 				cmd.CommandType = CommandType.StoredProcedure
 				Try
-					Dim trailerParam As SqlParameter = cmd.Parameters.AddWithValue("@TrailerId", trailerLoad.Trailer)
-					Dim shipDateParam As SqlParameter = cmd.Parameters.AddWithValue("@ShipDate", trailerLoad.ShipDate)
+					cmd.Parameters.AddWithValue("@TrailerId", trailerLoad.Trailer)
+					cmd.Parameters.AddWithValue("@ShipDate", trailerLoad.ShipDate)
 
-					Dim LoadIDparam = cmd.Parameters.Add("@LoadId", SqlDbType.BigInt)
+					cmd.Parameters.Add("@LoadId", SqlDbType.BigInt)
 					cmd.Parameters.Item("@LoadId").Direction = ParameterDirection.Output
 
 					Using rdr As SqlDataReader = cmd.ExecuteReader

@@ -171,7 +171,7 @@ Public Class SystemManager
 		' Exits only once StopEvent is signaled; ShutdownManager then runs on this same worker
 		' thread.
 		Do Until StopEvent.WaitOne(1000, False)
-			Dim signaledIndex As Integer = WaitHandle.WaitAny(eventArray)
+			WaitHandle.WaitAny(eventArray)
 		Loop
 
 		ShutdownManager()
@@ -189,7 +189,7 @@ Public Class SystemManager
 
 		CabineTRACKCoreService.TestConnection(DatabasePaths.BuildCabineTrackConnection())
 
-		Dim testResult As Object = CabineTRACKCoreService.TestConnection(DatabasePaths.BuildEvveroConnection())
+		CabineTRACKCoreService.TestConnection(DatabasePaths.BuildEvveroConnection())
 
 		' Until this assignment, the shared GetAllStations returns an empty list and
 		' UpdateStationList returns False.

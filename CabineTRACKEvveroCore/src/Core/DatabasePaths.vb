@@ -39,7 +39,6 @@ Friend Module DatabasePaths
     ''' used. The first call runs App's shared constructor.
     ''' </summary>
     Friend Function BuildCabineTrackConnection() As String
-        Dim sqlCs As New SqlClient.SqlConnectionStringBuilder()
         Return SqlBuildConnectionString(CabineTRACK.Evvero.Core.App.Configuration.SQLCabineTRACKDataSource, _
                                         CabineTRACK.Evvero.Core.App.Configuration.SQLCabineTRACKInitialCatalog, _
                                         CabineTRACK.Evvero.Core.App.Configuration.SQLCabineTRACKIntegratedSecurity, _
@@ -49,7 +48,6 @@ Friend Module DatabasePaths
     End Function
 
     Friend Function BuildEvveroConnection() As String
-        Dim sqlCs As New SqlClient.SqlConnectionStringBuilder()
         Return SqlBuildConnectionString(CabineTRACK.Evvero.Core.App.Configuration.SQLEvveroDataSource, _
                                         CabineTRACK.Evvero.Core.App.Configuration.SQLEvveroInitialCatalog, _
                                         CabineTRACK.Evvero.Core.App.Configuration.SQLEvveroIntegratedSecurity, _
