@@ -20,13 +20,13 @@ Public Class App
             Configuration.Initialize()
         Catch ex As Exception
             'Replace the configuration corrupted file
-            Dim FileLogPath As String = CType(Configuration.Provider, ConfigurationFileConfigurationProvider(Of AppConfig)).ConfigurationFile
-            Dim LogPath As String = IO.Path.GetDirectoryName(FileLogPath)
+            Dim ConfigFile As String = CType(Configuration.Provider, ConfigurationFileConfigurationProvider(Of AppConfig)).ConfigurationFile
+            Dim ConfigFolder As String = IO.Path.GetDirectoryName(ConfigFile)
 
-            Dim brokenFile As String = IO.Path.Combine(LogPath, String.Format("{0}.broken.{1}.config", "configuration", Date.Now.ToString("yyyy-MM-dd_HH-mm-ss")))
+            Dim brokenFile As String = IO.Path.Combine(ConfigFolder, String.Format("{0}.broken.{1}.config", "configuration", Date.Now.ToString("yyyy-MM-dd_HH-mm-ss")))
             ' The bad file must be moved before the new instance initializes. Otherwise it would
             ' read the same file again. Names are stamped to the second.
-            IO.File.Move(FileLogPath, brokenFile)
+            IO.File.Move(ConfigFile, brokenFile)
 
             Configuration = New AppConfig()
             Configuration.Initialize()

@@ -17,7 +17,7 @@ Partial Public Class CabineTRACKCoreService
     Private Function LoadChildLabelsByOrder(conn As SqlClient.SqlConnection, partlabelIdentifier As String, componentReceivingTableId As Integer,
                                              ByRef alabels As List(Of ChildLabelRecord)) As Boolean
 
-        Dim lTestMode As Boolean = True
+        Dim lSuccess As Boolean = True
 
         'Initialize the Return Table
         alabels = New List(Of ChildLabelRecord)
@@ -48,7 +48,7 @@ Partial Public Class CabineTRACKCoreService
 
                     End While
 
-                    lTestMode = True
+                    lSuccess = True
                 End Using
 
             End Using
@@ -56,11 +56,11 @@ Partial Public Class CabineTRACKCoreService
         Catch ex As Exception
             ' The method returns False only when an exception is caught. An empty result still
             ' returns True with an empty list.
-            lTestMode = False
+            lSuccess = False
             Logger.Log(LogLevel.Exception, My.Resources.EX_CORESERVICE_INJECTCHILDLABELRECORD, ex.Message)
         End Try
 
-        Return lTestMode
+        Return lSuccess
     End Function
 
     ''' <summary>
@@ -70,7 +70,7 @@ Partial Public Class CabineTRACKCoreService
     Private Function LoadChildLabelsWithError(conn As SqlClient.SqlConnection, partlabelIdentifier As String,
                                               ByRef alabels As List(Of ChildLabelRecord), ByRef out_errorMessage As String) As Boolean
 
-        Dim lTestMode As Boolean = False
+        Dim lSuccess As Boolean = False
 
         'Initialize the Return Table
         alabels = New List(Of ChildLabelRecord)
@@ -112,7 +112,7 @@ Partial Public Class CabineTRACKCoreService
 
                         ' Success is set only after every row has been read. An exception
                         ' partway through leaves it False, with a partial list.
-                        lTestMode = True
+                        lSuccess = True
                     End Using
 
                 Catch ex As Exception
@@ -129,7 +129,7 @@ Partial Public Class CabineTRACKCoreService
             Logger.Log(LogLevel.Exception, "Unable to load child labels: {0}", ex.Message)
         End Try
 
-        Return lTestMode
+        Return lSuccess
     End Function
 
     ''' <summary>
@@ -139,7 +139,7 @@ Partial Public Class CabineTRACKCoreService
     Private Function LoadLabelCounter(conn As SqlClient.SqlConnection, partlabelIdentifier As String, componentReceivingTableId As Integer,
                                       ByRef out_labelIdentifier As Integer, ByRef out_itemNumber As String) As Boolean
 
-        Dim lTestMode As Boolean = False
+        Dim lSuccess As Boolean = False
 
         out_labelIdentifier = 0
 
@@ -178,7 +178,7 @@ Partial Public Class CabineTRACKCoreService
                     ' been disposed.
                     Dim lCounter As Integer = CInt(cmd.Parameters("@Counter").Value)
 
-                    lTestMode = True
+                    lSuccess = True
 
                 Catch ex As Exception
                     Logger.Log(LogLevel.Exception, "Unable to read the label counter", ex)
@@ -190,7 +190,7 @@ Partial Public Class CabineTRACKCoreService
             Logger.Log(LogLevel.Exception, "Unable to load the label counter: {0}", ex.Message)
         End Try
 
-        Return lTestMode
+        Return lSuccess
     End Function
 
 #Region "ComponentReceiving"
@@ -200,7 +200,7 @@ Partial Public Class CabineTRACKCoreService
     ''' </summary>
     Private Function CreateComponentReceivingItem(conn As SqlClient.SqlConnection, partlabelIdentifier As String, packingSlipNumber As String, effectiveDate As DateTime, Optional preferredBinIdentifier As String = Nothing) As Boolean
 
-        Dim lTestMode As Boolean = True
+        Dim lSuccess As Boolean = True
 
         Try
 
@@ -214,16 +214,16 @@ Partial Public Class CabineTRACKCoreService
 
                 cmd.ExecuteNonQuery()
 
-                lTestMode = True
+                lSuccess = True
 
             End Using
 
         Catch ex As Exception
             Logger.Log(LogLevel.Exception, My.Resources.EX_CORESERVICE_CREATECOMPONENTRECEIVING, ex)
-            lTestMode = False
+            lSuccess = False
         End Try
 
-        Return lTestMode
+        Return lSuccess
 
     End Function
 
@@ -234,7 +234,7 @@ Partial Public Class CabineTRACKCoreService
     ''' <returns>boolean value indicating whether part label was successfully received</returns>
     Private Function ReceiveComponents(conn As SqlClient.SqlConnection, partlabelIdentifier As String, packingSlipNumber As String, effectiveDateUTC As DateTime, IsManualReceive As Boolean, ByRef out_componentReceivingItemId As Integer, ByRef out_preferredBinIdentifier As String) As Boolean
 
-        Dim lTestMode As Boolean = True
+        Dim lSuccess As Boolean = True
 
         ' Both outputs are reset before the Try, so a failed call reports id 0 and no
         ' preferred bin.
@@ -270,14 +270,14 @@ Partial Public Class CabineTRACKCoreService
 
             End Using
 
-            lTestMode = True
+            lSuccess = True
 
         Catch ex As Exception
             Logger.Log(LogLevel.Exception, My.Resources.SE_ALERT_CORESERVICE_RECEIVECOMPONENTS, ex)
-            lTestMode = False
+            lSuccess = False
         End Try
 
-        Return lTestMode
+        Return lSuccess
 
     End Function
 
@@ -287,7 +287,7 @@ Partial Public Class CabineTRACKCoreService
     ''' </summary>
     Private Function SaveReceiveReferenceNumbers(conn As SqlClient.SqlConnection, componentReceivingItemId As Integer, purchaseOrderNumber As String, invoiceReferenceNumber As String) As Boolean
 
-        Dim lTestMode As Boolean = True
+        Dim lSuccess As Boolean = True
 
         Try
 
@@ -317,14 +317,14 @@ Partial Public Class CabineTRACKCoreService
             End Using
 
 
-            lTestMode = True
+            lSuccess = True
 
         Catch ex As Exception
             Logger.Log(LogLevel.Exception, My.Resources.EX_CORESERVICE_SAVERECEIVEREFERENCENUMBERS, ex)
-            lTestMode = False
+            lSuccess = False
         End Try
 
-        Return lTestMode
+        Return lSuccess
 
     End Function
 
@@ -336,7 +336,7 @@ Partial Public Class CabineTRACKCoreService
     ''' <returns>boolean value indicating whether label was successfully received</returns>
     Private Function ReceiveComponent(conn As SqlClient.SqlConnection, arrivalCodeIdentifier As String, componentReceivingItemId As Integer) As Boolean
 
-        Dim lTestMode As Boolean = True
+        Dim lSuccess As Boolean = True
 
         Try
 
@@ -349,16 +349,16 @@ Partial Public Class CabineTRACKCoreService
                 'variance is that this method should return 
                 '0 for success rather than number of records modified
                 'since number of records modified should be 1
-                lTestMode = (cmd.ExecuteNonQuery = 0)
+                lSuccess = (cmd.ExecuteNonQuery = 0)
 
             End Using
 
         Catch ex As Exception
             Logger.Log(LogLevel.Exception, My.Resources.EX_CORESERVICE_RECEIVECOMPONENT, ex)
-            lTestMode = False
+            lSuccess = False
         End Try
 
-        Return lTestMode
+        Return lSuccess
     End Function
 
 

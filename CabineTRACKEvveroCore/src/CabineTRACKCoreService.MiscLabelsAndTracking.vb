@@ -12,7 +12,7 @@ Partial Public Class CabineTRACKCoreService
 
   Public Function GetMiscLabelCount(ByVal Authtoken As String, ByVal WorkOrder As String, ByVal ProdNbr As Integer) As MiscLabelCountResponse Implements ICoreService.GetMiscLabelCount
     Dim sw As Stopwatch = Stopwatch.StartNew()
-    Dim tname As String = GetRemoteAddress()
+    Dim remoteAddress As String = GetRemoteAddress()
 
     Dim resp As New MiscLabelCountResponse(ErrorCode.Unknown, "")
     Dim stn As StationMaster = Nothing
@@ -53,7 +53,7 @@ Partial Public Class CabineTRACKCoreService
 
   Public Function LogMiscLabel(ByVal Authtoken As String, ByVal LabelType As String, ByVal MiscLabel As MiscLabelRecord) As CoreResponse Implements ICoreService.LogMiscLabel
     Dim sw As Stopwatch = Stopwatch.StartNew()
-    Dim tname As String = GetRemoteAddress()
+    Dim remoteAddress As String = GetRemoteAddress()
 
     Dim resp As New CoreResponse(ErrorCode.Unknown, "")
     Dim stn As StationMaster = Nothing
@@ -145,7 +145,7 @@ Partial Public Class CabineTRACKCoreService
     sw.Stop()
     ' ElapsedTicks are Stopwatch ticks, which depend on Stopwatch.Frequency, not 100 ns TimeSpan
     ' ticks.
-    LogThis(LogLevel.Debug, "", Now.ToString(), "***", tname, sw.ElapsedTicks.ToString())
+    LogThis(LogLevel.Debug, "", Now.ToString(), "***", remoteAddress, sw.ElapsedTicks.ToString())
     resp.CurrentTime = Now
 
     Return resp

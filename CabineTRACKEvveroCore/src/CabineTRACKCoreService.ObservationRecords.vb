@@ -19,7 +19,7 @@ Partial Public Class CabineTRACKCoreService
     ''' Writes one observation row through the shared command. It returns True only when exactly one
     ''' row is affected. Errors are logged and returned as False, never rethrown.
     ''' </summary>
-    Private Function InsertObservation(dbConn As SqlClient.SqlCommand, observation As Observation) As Boolean
+    Private Function InsertObservation(dbCmd As SqlClient.SqlCommand, observation As Observation) As Boolean
 
         Dim result = False
 
@@ -27,15 +27,15 @@ Partial Public Class CabineTRACKCoreService
 
             ' The command object is reused for every statement, so the previous call's parameters
             ' must be removed before this call adds its own.
-            dbConn.Parameters.Clear()
-            dbConn.CommandText = Config.ObservationInsertSQL
+            dbCmd.Parameters.Clear()
+            dbCmd.CommandText = Config.ObservationInsertSQL
 
-            dbConn.Parameters.AddWithValue(Config.ParamNameObservationTime, observation.Timestamp)
-            dbConn.Parameters.AddWithValue(Config.ParamNameID, observation.Identifier)
-            dbConn.Parameters.AddWithValue(Config.ParamNameRFIDEPC, observation.RFIDEPC)
+            dbCmd.Parameters.AddWithValue(Config.ParamNameObservationTime, observation.Timestamp)
+            dbCmd.Parameters.AddWithValue(Config.ParamNameID, observation.Identifier)
+            dbCmd.Parameters.AddWithValue(Config.ParamNameRFIDEPC, observation.RFIDEPC)
 
             ' Zero rows or more than one row both count as failure, and neither case is logged.
-            result = (dbConn.ExecuteNonQuery() = 1)
+            result = (dbCmd.ExecuteNonQuery() = 1)
 
         Catch ex As Exception
 
@@ -53,25 +53,25 @@ Partial Public Class CabineTRACKCoreService
     ''' Updates the location record for an observation. An observation without a Location is
     ''' skipped: nothing is executed, nothing is logged, and False is returned.
     ''' </summary>
-    Private Function UpdateObservation(dbConn As SqlClient.SqlCommand, observation As Observation) As Boolean
+    Private Function UpdateObservation(dbCmd As SqlClient.SqlCommand, observation As Observation) As Boolean
 
         Dim result = False
 
         Try
 
-            dbConn.Parameters.Clear()
-            dbConn.CommandText = Config.ObservationUpdateSQL
+            dbCmd.Parameters.Clear()
+            dbCmd.CommandText = Config.ObservationUpdateSQL
 
             If observation.Location IsNot Nothing Then
 
-                dbConn.Parameters.Add(CreateParameter(Config.ParamNameLocationName, observation.Location.Name))
-                dbConn.Parameters.Add(CreateParameter(Config.ParamNameLocationID, observation.Location.Identifier))
-                dbConn.Parameters.Add(CreateParameter(Config.ParamNameComponentWidth, observation.ComponentWidth))
-                dbConn.Parameters.Add(CreateParameter(Config.ParamNameComponentHeight, observation.ComponentHeight))
-                dbConn.Parameters.Add(CreateParameter(Config.ParamNameLocationRecords, observation.Location.Records, Config.DefaultParameterSize, True))
-                dbConn.Parameters.Add(CreateParameter(Config.ParamNameLocationTimestamp, observation.Location.Timestamp))
-                dbConn.Parameters.Add(CreateParameter(Config.PAramNameQuantity, observation.Location.Quantity))
-                dbConn.Parameters.Add(CreateParameter(Config.ParamNameLocationDescription, observation.Location.Description))
+                dbCmd.Parameters.Add(CreateParameter(Config.ParamNameLocationName, observation.Location.Name))
+                dbCmd.Parameters.Add(CreateParameter(Config.ParamNameLocationID, observation.Location.Identifier))
+                dbCmd.Parameters.Add(CreateParameter(Config.ParamNameComponentWidth, observation.ComponentWidth))
+                dbCmd.Parameters.Add(CreateParameter(Config.ParamNameComponentHeight, observation.ComponentHeight))
+                dbCmd.Parameters.Add(CreateParameter(Config.ParamNameLocationRecords, observation.Location.Records, Config.DefaultParameterSize, True))
+                dbCmd.Parameters.Add(CreateParameter(Config.ParamNameLocationTimestamp, observation.Location.Timestamp))
+                dbCmd.Parameters.Add(CreateParameter(Config.PAramNameQuantity, observation.Location.Quantity))
+                dbCmd.Parameters.Add(CreateParameter(Config.ParamNameLocationDescription, observation.Location.Description))
 
                 result = True
 
@@ -85,7 +85,7 @@ Partial Public Class CabineTRACKCoreService
             ' with an incomplete parameter set.
             If result Then
                 ' An update that matches no row returns False without logging an error.
-                result = (dbConn.ExecuteNonQuery() = 1)
+                result = (dbCmd.ExecuteNonQuery() = 1)
             End If
 
         Catch ex As Exception
@@ -103,7 +103,7 @@ Partial Public Class CabineTRACKCoreService
     ''' <summary>
     ''' Inserts one take-away label row. It returns True only when exactly one row is inserted.
     ''' </summary>
-    Private Function InsertChildLabel(dbConn As SqlClient.SqlCommand, takeawayItem As ChildLabelRecord) As Boolean
+    Private Function InsertChildLabel(dbCmd As SqlClient.SqlCommand, takeawayItem As ChildLabelRecord) As Boolean
 
         Dim result = False
 
@@ -113,21 +113,21 @@ Partial Public Class CabineTRACKCoreService
 
         Try
 
-            dbConn.Parameters.Clear()
-            dbConn.CommandText = Config.ObservationRecordInsertSQL
+            dbCmd.Parameters.Clear()
+            dbCmd.CommandText = Config.ObservationRecordInsertSQL
 
-            dbConn.Parameters.AddWithValue(Config.ParamNameOrderNumber, takeawayItem.OrderNumber)
-            dbConn.Parameters.AddWithValue(Config.ParamNameChildNumber, takeawayItem.ChildNumber)
-            dbConn.Parameters.AddWithValue(Config.PAramNameQuantity, takeawayItem.Quantity)
-            dbConn.Parameters.AddWithValue(Config.ParamNameItemNumber, takeawayItem.ItemNumber)
-            dbConn.Parameters.AddWithValue(Config.ParamNameLabel, takeawayItem.Identifier)
-            dbConn.Parameters.AddWithValue(Config.ParamNameRFIDEPC, takeawayItem.RFIDEPC)
-            dbConn.Parameters.AddWithValue(Config.ParamNameTimestamp, takeawayItem.CreateTime)
-            dbConn.Parameters.Add(CreateParameter(Config.ParamNamePlantItemName, takeawayItem.PlantItemName, Config.DefaultParameterSize, True))
-            dbConn.Parameters.Add(CreateParameter(Config.ParamNameProductionNumber, takeawayItem.ProductionNumber))
-            dbConn.Parameters.Add(CreateParameter(Config.ParamNameOrderQuantity, takeawayItem.OrderQuantity))
-            dbConn.Parameters.Add(CreateParameter(Config.ParamNameUnitOfMeasure, takeawayItem.UnitOfMeasure, Config.DefaultParameterSize, True))
-            result = (dbConn.ExecuteNonQuery() = 1)
+            dbCmd.Parameters.AddWithValue(Config.ParamNameOrderNumber, takeawayItem.OrderNumber)
+            dbCmd.Parameters.AddWithValue(Config.ParamNameChildNumber, takeawayItem.ChildNumber)
+            dbCmd.Parameters.AddWithValue(Config.PAramNameQuantity, takeawayItem.Quantity)
+            dbCmd.Parameters.AddWithValue(Config.ParamNameItemNumber, takeawayItem.ItemNumber)
+            dbCmd.Parameters.AddWithValue(Config.ParamNameLabel, takeawayItem.Identifier)
+            dbCmd.Parameters.AddWithValue(Config.ParamNameRFIDEPC, takeawayItem.RFIDEPC)
+            dbCmd.Parameters.AddWithValue(Config.ParamNameTimestamp, takeawayItem.CreateTime)
+            dbCmd.Parameters.Add(CreateParameter(Config.ParamNamePlantItemName, takeawayItem.PlantItemName, Config.DefaultParameterSize, True))
+            dbCmd.Parameters.Add(CreateParameter(Config.ParamNameProductionNumber, takeawayItem.ProductionNumber))
+            dbCmd.Parameters.Add(CreateParameter(Config.ParamNameOrderQuantity, takeawayItem.OrderQuantity))
+            dbCmd.Parameters.Add(CreateParameter(Config.ParamNameUnitOfMeasure, takeawayItem.UnitOfMeasure, Config.DefaultParameterSize, True))
+            result = (dbCmd.ExecuteNonQuery() = 1)
 
         Catch ex As Exception
 

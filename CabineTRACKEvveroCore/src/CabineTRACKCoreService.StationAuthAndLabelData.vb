@@ -19,15 +19,15 @@ Partial Public Class CabineTRACKCoreService
         st_obj.AuthToken = Nothing
         st_obj.AuthTimestamp = Date.UtcNow
         Try
-            Using sqlDataAdapter1 As SqlCommand = sqlcnx.CreateCommand()
-                sqlDataAdapter1.CommandText = "SELECT StationMaster.StationId FROM StationMaster WHERE StationMaster.AuthToken = @AuthToken AND StationMaster.AuthTimestamp < @AuthTimestamp AND StationMaster.Name = @StationName"
+            Using sqlCmd As SqlCommand = sqlcnx.CreateCommand()
+                sqlCmd.CommandText = "SELECT StationMaster.StationId FROM StationMaster WHERE StationMaster.AuthToken = @AuthToken AND StationMaster.AuthTimestamp < @AuthTimestamp AND StationMaster.Name = @StationName"
                 ' This binds the UtcNow just set above, so only rows with an older timestamp can
                 ' match.
-                sqlDataAdapter1.Parameters.AddWithValue("@AuthTimestamp", st_obj.AuthTimestamp)
-                sqlDataAdapter1.Parameters.AddWithValue("@AuthToken", If(authToken, ""))
-                sqlDataAdapter1.Parameters.AddWithValue("@StationName", st_obj.Name)
+                sqlCmd.Parameters.AddWithValue("@AuthTimestamp", st_obj.AuthTimestamp)
+                sqlCmd.Parameters.AddWithValue("@AuthToken", If(authToken, ""))
+                sqlCmd.Parameters.AddWithValue("@StationName", st_obj.Name)
                 ' Returns True only when the first column of the first row equals 1.
-                ret = (sqlDataAdapter1.ExecuteScalar() = 1)
+                ret = (sqlCmd.ExecuteScalar() = 1)
             End Using
         Catch ex As Exception
             ret = False
@@ -40,15 +40,15 @@ Partial Public Class CabineTRACKCoreService
     Private Function ValidateStationAuth(ByVal sqlCnx As SqlConnection, ByVal st_obj As StationMaster) As Boolean
         Dim ret As Boolean = False
         Try
-            Using sqlDataAdapter1 As SqlCommand = sqlCnx.CreateCommand()
-                sqlDataAdapter1.CommandText = "UpdateLineServer_by_AuthID_AuthToken"
-                sqlDataAdapter1.CommandType = CommandType.StoredProcedure
-                sqlDataAdapter1.Parameters.AddWithValue("@AuthId", st_obj.AuthId)
-                sqlDataAdapter1.Parameters.AddWithValue("@AuthToken", st_obj.AuthToken)
-                sqlDataAdapter1.Parameters.AddWithValue("@AuthTimestamp", st_obj.AuthTimestamp)
-                sqlDataAdapter1.Parameters.AddWithValue("@StationName", st_obj.Name)
+            Using sqlCmd As SqlCommand = sqlCnx.CreateCommand()
+                sqlCmd.CommandText = "UpdateLineServer_by_AuthID_AuthToken"
+                sqlCmd.CommandType = CommandType.StoredProcedure
+                sqlCmd.Parameters.AddWithValue("@AuthId", st_obj.AuthId)
+                sqlCmd.Parameters.AddWithValue("@AuthToken", st_obj.AuthToken)
+                sqlCmd.Parameters.AddWithValue("@AuthTimestamp", st_obj.AuthTimestamp)
+                sqlCmd.Parameters.AddWithValue("@StationName", st_obj.Name)
                 ' Returns True only when the first column of the first row equals 1.
-                ret = (sqlDataAdapter1.ExecuteScalar() = 1)
+                ret = (sqlCmd.ExecuteScalar() = 1)
             End Using
         Catch ex As Exception
             ret = False
@@ -64,18 +64,18 @@ Partial Public Class CabineTRACKCoreService
         ' read so far while the result is False.
         lcr = New List(Of MiscLabelDataRecord)
         Try
-            Using sqlDataAdapter1 As SqlCommand = sqlcnx.CreateCommand()
+            Using sqlCmd As SqlCommand = sqlcnx.CreateCommand()
                 ' The procedure name takes the configured prefix, so it must match the procedures
                 ' deployed for that configuration.
-                sqlDataAdapter1.CommandText = App.Configuration.ProcedurePrefix & "GetMiscLabelData_by_ItemCode"
-                sqlDataAdapter1.CommandType = CommandType.StoredProcedure
+                sqlCmd.CommandText = App.Configuration.ProcedurePrefix & "GetMiscLabelData_by_ItemCode"
+                sqlCmd.CommandType = CommandType.StoredProcedure
                 ' Read errors are logged here and leave the result False. The outer handler covers
                 ' failures in creating the command.
                 Try
-                    sqlDataAdapter1.Parameters.AddWithValue("@ItemCode", itemcode)
-                    sqlDataAdapter1.Parameters.Add("@ReturnValue", SqlDbType.Int)
-                    sqlDataAdapter1.Parameters("@ReturnValue").Direction = ParameterDirection.ReturnValue
-                    Using reader As SqlDataReader = sqlDataAdapter1.ExecuteReader()
+                    sqlCmd.Parameters.AddWithValue("@ItemCode", itemcode)
+                    sqlCmd.Parameters.Add("@ReturnValue", SqlDbType.Int)
+                    sqlCmd.Parameters("@ReturnValue").Direction = ParameterDirection.ReturnValue
+                    Using reader As SqlDataReader = sqlCmd.ExecuteReader()
                         While reader.Read()
                             Dim vt_lcr As New MiscLabelDataRecord
                             With vt_lcr
@@ -104,7 +104,7 @@ Partial Public Class CabineTRACKCoreService
                     End Using
                     ' The return value is only filled in once the reader is closed, so this read
                     ' must stay after the reader's Using block.
-                    Trace.WriteLine(sqlDataAdapter1.Parameters("@ReturnValue").Value)
+                    Trace.WriteLine(sqlCmd.Parameters("@ReturnValue").Value)
                     ' True means every row was read. An item code with no rows still returns True
                     ' with an empty list.
                     ret = True

@@ -269,7 +269,7 @@ prefinish:
                 If (stn IsNot Nothing) Then
                     If (CoreMessage.IsError(stn)) Then
                         resp.SetError(stn.ErrCode, stn.ErrMsg)
-                        GoTo arounddaworld
+                        GoTo finish
                     Else
                         ' The response is logged before listeners are told of the new status. A
                         ' token that matches no station raises no event and leaves the response at
@@ -281,11 +281,11 @@ prefinish:
 #End Region
             Else
                 resp.SetError(ErrorCode.SQL_CONN_FAIL, "Unable to connect to the station database")
-                GoTo arounddaworld
+                GoTo finish
             End If
         End Using
 
-arounddaworld:
+finish:
 
         req_start.Stop()
 

@@ -29,20 +29,20 @@ Partial Public Class CabineTRACKCoreService
             If TryOpenConnection(SqlConn, ErrMsg) Then
                 Try
                     Using SqlCmd = New SqlClient.SqlCommand(My.Resources.SProc_DBStationMasterSel, SqlConn)
-                        Using SqlRdrCompTyp = SqlCmd.ExecuteReader
+                        Using SqlRdr = SqlCmd.ExecuteReader
 
-                            While SqlRdrCompTyp.Read
+                            While SqlRdr.Read
 
                                 Dim ThisStnMaster As New StationMaster
                                 With ThisStnMaster
-                                    .Name = CStr(SqlRdrCompTyp(My.Resources.DBFld_StationMaster_Name))
-                                    .Description = CStr(SqlRdrCompTyp(My.Resources.DBFld_StationMaster_Description))
-                                    .CreationDate = CDate(SqlRdrCompTyp(My.Resources.DBFld_StationMaster_CreationDate))
-                                    .ActivationKey = CStr(SqlRdrCompTyp(My.Resources.DBFld_StationMaster_ActivationKey))
-                                    .MachineId = CStr(SqlRdrCompTyp(My.Resources.DBFld_StationMaster_MachineId))
-                                    .AuthToken = CStr(SqlRdrCompTyp(My.Resources.DBFld_StationMaster_AuthToken))
-                                    .AuthTimestamp = CDate(SqlRdrCompTyp(My.Resources.DBFld_StationMaster_AuthTimestamp))
-                                    .LicenseKey = CStr(SqlRdrCompTyp(My.Resources.DBFld_StationMaster_LicenseKey))
+                                    .Name = CStr(SqlRdr(My.Resources.DBFld_StationMaster_Name))
+                                    .Description = CStr(SqlRdr(My.Resources.DBFld_StationMaster_Description))
+                                    .CreationDate = CDate(SqlRdr(My.Resources.DBFld_StationMaster_CreationDate))
+                                    .ActivationKey = CStr(SqlRdr(My.Resources.DBFld_StationMaster_ActivationKey))
+                                    .MachineId = CStr(SqlRdr(My.Resources.DBFld_StationMaster_MachineId))
+                                    .AuthToken = CStr(SqlRdr(My.Resources.DBFld_StationMaster_AuthToken))
+                                    .AuthTimestamp = CDate(SqlRdr(My.Resources.DBFld_StationMaster_AuthTimestamp))
+                                    .LicenseKey = CStr(SqlRdr(My.Resources.DBFld_StationMaster_LicenseKey))
 
                                 End With
                                 StnMasterOut.Add(ThisStnMaster)
@@ -162,16 +162,16 @@ Partial Public Class CabineTRACKCoreService
     ''' Store the open state and the message of a service status.
     ''' </summary>
     ''' <param name="CurStatus"></param>
-    ''' <param name="BinVal"></param>
+    ''' <param name="IsOpen"></param>
     ''' <param name="ErrMsg"></param>
     ''' <remarks>Raises the state-changed event if the open state changes</remarks>
-    Private Shared Sub SetStatus(ByVal CurStatus As ServiceStatus, ByVal BinVal As Boolean, ByVal ErrMsg As String)
+    Private Shared Sub SetStatus(ByVal CurStatus As ServiceStatus, ByVal IsOpen As Boolean, ByVal ErrMsg As String)
         CurStatus.ErrMsg = ErrMsg
 
         ' The message is always replaced, but the event fires only on a change of open state.
         ' Repeated failures therefore update the text without raising the event again.
-        If CurStatus.IsOpen <> BinVal Then
-            CurStatus.IsOpen = BinVal
+        If CurStatus.IsOpen <> IsOpen Then
+            CurStatus.IsOpen = IsOpen
             RaiseEvent StateChangedHandler(CurStatus)
         End If
     End Sub
@@ -188,7 +188,7 @@ Partial Public Class CabineTRACKCoreService
                                              Optional ByRef ErrMsg As String = "") As Boolean
         TryOpenConnection = False
         ' Read before Open: an opened connection leaves the password out of its string.
-        Dim ConnInstance As String = SqlConn.ConnectionString
+        Dim ConnStr As String = SqlConn.ConnectionString
 
         Try
             SqlConn.Open()
@@ -206,9 +206,9 @@ Partial Public Class CabineTRACKCoreService
         ' configured MessageStoreCS and NotifyStoreCS. Any other string, such as one passed to
         ' TestConnection, opens or fails without touching either status. This runs after both
         ' success and failure, so every open attempt on a store refreshes its status.
-        If ConnInstance = App.Configuration.MessageStoreCS Then
+        If ConnStr = App.Configuration.MessageStoreCS Then
             SetStatus(PrimaryStatus, TryOpenConnection, ErrMsg)
-        ElseIf ConnInstance = App.Configuration.NotifyStoreCS Then
+        ElseIf ConnStr = App.Configuration.NotifyStoreCS Then
             SetStatus(SecondaryStatus, TryOpenConnection, ErrMsg)
         End If
     End Function

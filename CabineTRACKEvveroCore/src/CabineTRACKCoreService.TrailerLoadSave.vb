@@ -13,7 +13,7 @@ Partial Public Class CabineTRACKCoreService
 
     SaveTrailerLoad = False
     Dim strTable As String = Nothing
-    Dim intSort As Integer = 1
+    Dim intExpectedRows As Integer = 1
 
     Try
 
@@ -36,7 +36,7 @@ Partial Public Class CabineTRACKCoreService
         If Not fil.TrailerItems Is Nothing Then
 
           If fil.TrailerItems.Count > 0 Then
-            intSort += fil.TrailerItems.Count
+            intExpectedRows += fil.TrailerItems.Count
             strTable &= ", " & TRAILERITEMS
 
             For Each rcd As RenleTro.CabineTRACK.Evvero.TrailerDetailRecord In fil.TrailerItems
@@ -115,7 +115,7 @@ Partial Public Class CabineTRACKCoreService
 
         DCmd.CommandText = strTable
 
-        SaveTrailerLoad = DCmd.ExecuteNonQuery() = intSort
+        SaveTrailerLoad = DCmd.ExecuteNonQuery() = intExpectedRows
 
       End Using
 

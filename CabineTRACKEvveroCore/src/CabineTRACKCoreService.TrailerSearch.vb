@@ -11,7 +11,7 @@ Partial Public Class CabineTRACKCoreService
     ''' Returns True whenever the query runs, even if it finds no rows; loadBase then stays
     ''' Nothing and load.TrailerItems is empty.
     ''' </summary>
-    Private Function TryLoadTrailer(ByVal c As SqlConnection, ByRef loadBase As TrailerMaster, ByRef load As TrailerLoad, ByRef errorTest As String) As Boolean
+    Private Function TryLoadTrailer(ByVal c As SqlConnection, ByRef loadBase As TrailerMaster, ByRef load As TrailerLoad, ByRef errorMessage As String) As Boolean
         TryLoadTrailer = False
 
         ' The item list is replaced before the query, so if a read fails partway, load keeps
@@ -19,7 +19,7 @@ Partial Public Class CabineTRACKCoreService
         load.TrailerItems = New List(Of TrailerDetailRecord)
 
         loadBase = Nothing
-        errorTest = Nothing
+        errorMessage = Nothing
         Try
 
             Using com As SqlCommand = c.CreateCommand()
@@ -96,7 +96,7 @@ Partial Public Class CabineTRACKCoreService
                 Catch ex As Exception
                     ' This handler keeps com in scope, so the log can name the stored
                     ' procedure.
-                    errorTest = ex.Message
+                    errorMessage = ex.Message
                     TryLoadTrailer = False
                     Log(LogLevel.Error, com.CommandText & " failed with message {0}", ex)
                 End Try
@@ -104,7 +104,7 @@ Partial Public Class CabineTRACKCoreService
         Catch ex As Exception
             ' This handler catches failures from CreateCommand, where no command text exists
             ' yet to log.
-            errorTest = ex.Message
+            errorMessage = ex.Message
             TryLoadTrailer = False
             Log(LogLevel.Error, "An Error Occurred searching for load with message {0}", ex.Message)
         End Try

@@ -41,8 +41,8 @@ Partial Public Class CabineTRACKCoreService
 					Using rdr As SqlDataReader = cmd.ExecuteReader
 						'Fill the datalist
 						While rdr.Read
-							Dim courseRecord As TrailerDetailRecord = New TrailerDetailRecord()
-							With courseRecord
+							Dim detailRecord As TrailerDetailRecord = New TrailerDetailRecord()
+							With detailRecord
 
 								.Load_Id = Number.DbTranslate(rdr.Item("TrailerLoadId"))
 								.Identifier = Number.DbTranslate(rdr.Item("TrailerLoadIdentifier"))
@@ -58,21 +58,21 @@ Partial Public Class CabineTRACKCoreService
 								' Identifier, so those must be assigned above this line.
 								.RFIDEPC = EpcClientHelper128.FormatForClient(Mouser128.CreateEpc128(
 																						Mouser128.FilterValues.Trailer,
-																						courseRecord.OrderNumber,
-																						courseRecord.ProductionNumber,
-																						courseRecord.ItemNumber,
-																						courseRecord.Identifier))
+																						detailRecord.OrderNumber,
+																						detailRecord.ProductionNumber,
+																						detailRecord.ItemNumber,
+																						detailRecord.Identifier))
 								' Takes the whole record, so it stays after every other field is
 								' set.
-								.RFIDUID = UidHelper.CreateUid(courseRecord)
+								.RFIDUID = UidHelper.CreateUid(detailRecord)
 
 							End With
-							trailerLoad.TrailerItems.Add(courseRecord)
+							trailerLoad.TrailerItems.Add(detailRecord)
 						End While
 					End Using
 					' An output parameter is only filled once the reader is closed, so this read
 					' must stay after the Using block.
-					Dim numRowsAffected As Integer = CInt(cmd.Parameters.Item("@LoadId").Value)
+					Dim loadId As Integer = CInt(cmd.Parameters.Item("@LoadId").Value)
 					success = True
 				Catch ex As Exception
 					Log(LogLevel.Error, cmd.CommandText & " failed ({0})", ex)
