@@ -24,7 +24,7 @@ Partial Public Class CabineTRACKCoreService
     Private Const LOG_AUTHSTATION As String = "AuthenticateStation from {0} with key {1} took {2} ms"
     Private Const LOG_UNABLE_LOGOUT As String = "Station {0} signed off, but its authorization was not found"
     Private Const DefaultErrorMsg As String = "The request was not processed."
-    Private Const MinEmloyeesAcceptedByClients As Integer = 1
+    Private Const MinEmployeesAcceptedByClients As Integer = 1
 
     Private Const TRAILERS As String = "Trailers"
     Private Const TRAILERITEMS As String = "TrailerDetail"

@@ -70,7 +70,7 @@ Partial Public Class CabineTRACKCoreService
                 dbCmd.Parameters.Add(CreateParameter(Config.ParamNameComponentHeight, observation.ComponentHeight))
                 dbCmd.Parameters.Add(CreateParameter(Config.ParamNameLocationRecords, observation.Location.Records, Config.DefaultParameterSize, True))
                 dbCmd.Parameters.Add(CreateParameter(Config.ParamNameLocationTimestamp, observation.Location.Timestamp))
-                dbCmd.Parameters.Add(CreateParameter(Config.PAramNameQuantity, observation.Location.Quantity))
+                dbCmd.Parameters.Add(CreateParameter(Config.ParamNameQuantity, observation.Location.Quantity))
                 dbCmd.Parameters.Add(CreateParameter(Config.ParamNameLocationDescription, observation.Location.Description))
 
                 result = True
@@ -118,7 +118,7 @@ Partial Public Class CabineTRACKCoreService
 
             dbCmd.Parameters.AddWithValue(Config.ParamNameOrderNumber, takeawayItem.OrderNumber)
             dbCmd.Parameters.AddWithValue(Config.ParamNameChildNumber, takeawayItem.ChildNumber)
-            dbCmd.Parameters.AddWithValue(Config.PAramNameQuantity, takeawayItem.Quantity)
+            dbCmd.Parameters.AddWithValue(Config.ParamNameQuantity, takeawayItem.Quantity)
             dbCmd.Parameters.AddWithValue(Config.ParamNameItemNumber, takeawayItem.ItemNumber)
             dbCmd.Parameters.AddWithValue(Config.ParamNameLabel, takeawayItem.Identifier)
             dbCmd.Parameters.AddWithValue(Config.ParamNameRFIDEPC, takeawayItem.RFIDEPC)

@@ -86,9 +86,9 @@ Partial Public Class CabineTRACKCoreService
                             handler.Invoke(sm, My.Resources.GetActiveEmployeeListRequest)
                         End If
                         If LoadEmployees(sqlcnx, r.Employees) Then
-                            ' Fewer employees than MinEmloyeesAcceptedByClients is an error even
+                            ' Fewer employees than MinEmployeesAcceptedByClients is an error even
                             ' when the query itself succeeded.
-                            If r.Employees.Count >= MinEmloyeesAcceptedByClients Then
+                            If r.Employees.Count >= MinEmployeesAcceptedByClients Then
                                 r.Success()
                             Else
                                 r.SetError(ErrorCode.TooFewEmployees, My.Resources.TooFewEmployeesMsg)
@@ -136,7 +136,7 @@ Partial Public Class CabineTRACKCoreService
                         If LoadPartDescriptions(sqlcnx, r.PartDescriptions) Then
                             ' The same minimum used for employees also applies to part
                             ' descriptions.
-                            If r.PartDescriptions.Count >= MinEmloyeesAcceptedByClients Then
+                            If r.PartDescriptions.Count >= MinEmployeesAcceptedByClients Then
                                 r.Success()
                             Else
                                 r.SetError(ErrorCode.TooFewEmployees, My.Resources.TooFewPartDescriptionsMsg)

@@ -118,7 +118,7 @@ Public Class StationManager
         Else
             ' Core service handlers are attached only after the initial load succeeds, so updates
             ' always find a populated list.
-            AddHandler CabineTRACKCoreService.ClientStatusUpdated, AddressOf Me.OnClientSatusUpdated
+            AddHandler CabineTRACKCoreService.ClientStatusUpdated, AddressOf Me.OnClientStatusUpdated
             AddHandler CabineTRACKCoreService.ClientTransactionReceived, AddressOf Me.OnClientTransactionReceived
             AddHandler CabineTRACKCoreService.ClientConnectionChanged, AddressOf Me.OnClientConnectionChange
 
@@ -139,7 +139,7 @@ Public Class StationManager
         mShutdownInProgress = True
         ' Handlers are detached before the list is emptied, so no core service callback runs
         ' against stations being removed.
-        RemoveHandler CabineTRACKCoreService.ClientStatusUpdated, AddressOf Me.OnClientSatusUpdated
+        RemoveHandler CabineTRACKCoreService.ClientStatusUpdated, AddressOf Me.OnClientStatusUpdated
         RemoveHandler CabineTRACKCoreService.ClientTransactionReceived, AddressOf Me.OnClientTransactionReceived
         RemoveHandler CabineTRACKCoreService.ClientConnectionChanged, AddressOf Me.OnClientConnectionChange
         CloseAllStations()
@@ -435,7 +435,7 @@ Public Class StationManager
         End If
     End Sub
 
-    Private Sub OnClientSatusUpdated(StnMaster As StationMaster, StnStatus As StationStatus)
+    Private Sub OnClientStatusUpdated(StnMaster As StationMaster, StnStatus As StationStatus)
         Dim StnInfo As StationInfo = LookupStationByName(StnMaster.Name)
         ' A name not in the list is not added here; it schedules a full reload on the manager
         ' thread.

@@ -16,7 +16,7 @@ Friend NotInheritable Class Config
     Friend Const ParamNameComponentHeight As String = "@ComponentHeight"
     Friend Const ParamNameLocationRecords As String = "@LocationRecords"
     Friend Const ParamNameLocationTimestamp As String = "@LocationTimestamp"
-    Friend Const PAramNameQuantity As String = "@Quantity"
+    Friend Const ParamNameQuantity As String = "@Quantity"
     Friend Const ParamNameLocationDescription As String = "@LocationDescription"
     Friend Const ParamNameOrderNumber As String = "@OrderNumber"
     Friend Const ParamNameChildNumber As String = "@ChildNumber"
