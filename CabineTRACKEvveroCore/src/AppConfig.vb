@@ -19,7 +19,7 @@ Public Class AppConfig
     Private Const DEFAULT_OBSERVATION_LOG_PURGE_DAYS As Integer = 180
 
 
-    Private Const DEFAULT_LD_LOCAL_RFID_STORAGE_PATH As String = ".\RFID"
+    Private Const DEFAULT_LD_SQL_RFID_DATA_SOURCE As String = ".\RFID"
 
     Private Const DEFAULT_LD_SQL_RFID_DATABASE_NAME As String = "Evvero_RFID"
 
@@ -30,7 +30,7 @@ Public Class AppConfig
     Private Const DEFAULT_LD_SQL_RFID_PASSWORD As String = ""
 
 
-    Private Const DEFAULT_HOSTING_RFID_FILESYSTEM_PATH As String = ".\RFID"
+    Private Const DEFAULT_HOSTING_RFID_DATA_SOURCE As String = ".\RFID"
 
     Private Const DEFAULT_HOSTING_RFID_DATABASE_NAME As String = "Evvero_RFID"
 
@@ -119,13 +119,13 @@ Public Class AppConfig
         ObservationLogPurgeDays = DEFAULT_OBSERVATION_LOG_PURGE_DAYS
 
 
-        SQLCabineTRACKDataSource = DEFAULT_LD_LOCAL_RFID_STORAGE_PATH
+        SQLCabineTRACKDataSource = DEFAULT_LD_SQL_RFID_DATA_SOURCE
         SQLCabineTRACKInitialCatalog = DEFAULT_LD_SQL_RFID_DATABASE_NAME
         SQLCabineTRACKIntegratedSecurity = DEFAULT_LD_SQL_RFID_INTEGRATED_SECURITY
         SQLCabineTRACKUser = ""
         SQLCabineTRACKPassword = ""
 
-        SQLEvveroDataSource = DEFAULT_HOSTING_RFID_FILESYSTEM_PATH
+        SQLEvveroDataSource = DEFAULT_HOSTING_RFID_DATA_SOURCE
         SQLEvveroInitialCatalog = DEFAULT_HOSTING_RFID_DATABASE_NAME
         SQLEvveroIntegratedSecurity = DEFAULT_HOSTING_RFID_INTEGRATED_SECURITY
         SQLEvveroUser = ""

@@ -13,7 +13,7 @@ Partial Public Class CabineTRACKCoreService
     ''' when the query, the reading of rows and the read of the output parameter all succeed; each
     ''' failure is logged.
     ''' </summary>
-    Private Function GetMiscLabelData2(ByVal connection As SqlConnection, ByVal itemCode As String, ByVal completedByUnixTime As Integer, ByVal completedByDateZone2 As Integer, ByRef data As MiscLabelDataRecord) As Boolean
+    Private Function LoadMiscLabelDataItem(ByVal connection As SqlConnection, ByVal workOrder As String, ByVal productionNumber As Integer, ByVal mnum As Integer, ByRef data As MiscLabelDataRecord) As Boolean
         Dim success As Boolean = False
 
         ' Assigned before any database work, so the caller always gets a non-null record, even on
@@ -29,11 +29,11 @@ Partial Public Class CabineTRACKCoreService
                 ' This inner handler logs query and reading failures. The outer handler logs
                 ' failures raised while creating the command.
                 Try
-                    command.Parameters.AddWithValue(KindredStrings.ID_PARAM, itemCode)
+                    command.Parameters.AddWithValue(KindredStrings.WORK_ORDER_PARAM, workOrder)
 
-                    command.Parameters.AddWithValue(KindredStrings.COMPLETED_BY_UNIX_TIME_PARAM, completedByUnixTime)
+                    command.Parameters.AddWithValue(KindredStrings.PRODUCTION_NUMBER_PARAM, productionNumber)
 
-                    command.Parameters.AddWithValue(KindredStrings.COMPLETED_BY_DATE_ZONE2_PARAM, completedByDateZone2)
+                    command.Parameters.AddWithValue(KindredStrings.MNUM_PARAM, mnum)
 
                     command.Parameters.Add(KindredStrings.STATION_MASTER_ID_PARAM, SqlDbType.Int)
                     command.Parameters(KindredStrings.STATION_MASTER_ID_PARAM).Direction = ParameterDirection.Output
@@ -88,7 +88,7 @@ Partial Public Class CabineTRACKCoreService
     ''' Runs usp_GetMiscLabelCount for an item and barcode. response is written only when
     ''' RecordExists accepts the scalar; otherwise it keeps whatever the caller passed in.
     ''' </summary>
-    Private Function GetMiscLabelCount2(ByVal connection As SqlConnection, ByVal itemCode As String, ByVal miscLabelBarcode As String, ByRef response As MiscLabelCountResponse) As Boolean
+    Private Function LoadMiscLabelCount(ByVal connection As SqlConnection, ByVal itemCode As String, ByVal miscLabelBarcode As String, ByRef response As MiscLabelCountResponse) As Boolean
 
         Dim success As Boolean = False
 
@@ -130,7 +130,7 @@ Partial Public Class CabineTRACKCoreService
     ''' Opens and disposes its own connection. The result is True only when the connection opens and
     ''' RefreshStationAuth returns True.
     ''' </summary>
-    Friend Shared Function LoadMiscLabelsForStation(ByVal station As StationMaster) As Boolean
+    Friend Shared Function RefreshStationAuthorization(ByVal station As StationMaster) As Boolean
         Dim success As Boolean = False
 
         Try
@@ -144,7 +144,7 @@ Partial Public Class CabineTRACKCoreService
             End Using
         Catch ex As Exception
             success = False
-            LogError(LogLevel.Error, KindredStrings.LOAD_MISC_LABELS_FAIL_RESPONSE, ex)
+            LogError(LogLevel.Error, KindredStrings.REFRESH_STATION_FAIL_RESPONSE, ex)
         End Try
 
         Return success

@@ -25,13 +25,13 @@ Partial Public Class CabineTRACKCoreService
         stn = LoadStationByToken(conn, Authtoken)
         ' An unknown token returns the response still set to ErrorCode.Unknown.
         If stn Is Nothing Then Return resp
-        If IfIs(Of CoreMessage)(stn) Then SetResponse(resp, stn.ErrCode, stn.ErrMsg) : Return resp
+        If CoreMessage.IsError(stn) Then SetResponse(resp, stn.ErrCode, stn.ErrMsg) : Return resp
 
         ' The shared handler is copied to a local first, so the null check and the call both use
         ' the same delegate even if the field is changed in between.
         Dim handler As ClientTransactionReceivedDelegate = _transactionReceivedHandler
         If handler IsNot Nothing Then handler.Invoke(stn, "")
-        If Not GetMiscLabelCount2(conn, WorkOrder, CStr(ProdNbr), resp) Then
+        If Not LoadMiscLabelCount(conn, WorkOrder, CStr(ProdNbr), resp) Then
           SetResponse(resp, ErrorCode.FailedInsert, "")
           Return resp
         End If
@@ -42,7 +42,7 @@ Partial Public Class CabineTRACKCoreService
           Return resp
         End If
 
-        NotNothing(resp)
+        resp.SetOK()
 
       End If
     End Using
@@ -70,7 +70,7 @@ Partial Public Class CabineTRACKCoreService
           ' commit/rollback block ends it one way or the other.
           Dim trans As SqlTransaction = conn.BeginTransaction("")
           If stn IsNot Nothing Then
-            If IfIs(Of CoreMessage)(stn) Then
+            If CoreMessage.IsError(stn) Then
               SetResponse(resp, stn.ErrCode, stn.ErrMsg)
             Else
               Dim handler As ClientTransactionReceivedDelegate = _transactionReceivedHandler
@@ -113,7 +113,7 @@ Partial Public Class CabineTRACKCoreService
           If Success Then
             Try
               trans.Commit()
-              NotNothing(resp)
+              resp.SetOK()
             Catch ex As Exception
               LogThis(LogLevel.Exception, "", ex)
               Try

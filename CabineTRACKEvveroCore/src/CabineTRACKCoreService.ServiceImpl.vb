@@ -293,7 +293,7 @@ Partial Public Class CabineTRACKCoreService
                             handler.Invoke(sm, My.Resources.GetMiscLabelDataRequestByWorkOrderItemNumberAndMnum)
                         End If
 
-                        If Not GetMiscLabelData2(sqlcnx, WorkOrder, ProdNbr, Mnum, r.MiscLabelDataItem) Then
+                        If Not LoadMiscLabelDataItem(sqlcnx, WorkOrder, ProdNbr, Mnum, r.MiscLabelDataItem) Then
                             r.SetError(ErrorCode.MiscLabelDataByMnumRetrieveFailure, My.Resources.MiscLabelDataByMnumRetrieveFailure)
                         ElseIf r.MiscLabelDataItem Is Nothing Then
                             r.SetError(ErrorCode.NoRecordsReturned, My.Resources.NoMiscLabelDataItemRecordsFound)

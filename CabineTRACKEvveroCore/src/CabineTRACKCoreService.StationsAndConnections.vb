@@ -16,7 +16,7 @@ Partial Public Class CabineTRACKCoreService
     ''' This is a shared event, so handlers stay attached to the type rather than to any one
     ''' service instance.
     ''' </summary>
-    Public Shared Event StateChangedHandler As ServiceStateChangedDelegate
+    Public Shared Event DatabaseConnectionStateChanged As ServiceStateChangedDelegate
 
     Friend Shared Function LoadStations(ByRef StnMasterOut As List(Of StationMaster)) As Boolean
         LoadStations = False
@@ -172,7 +172,7 @@ Partial Public Class CabineTRACKCoreService
         ' Repeated failures therefore update the text without raising the event again.
         If CurStatus.IsOpen <> IsOpen Then
             CurStatus.IsOpen = IsOpen
-            RaiseEvent StateChangedHandler(CurStatus)
+            RaiseEvent DatabaseConnectionStateChanged(CurStatus)
         End If
     End Sub
 

@@ -126,11 +126,11 @@ Partial Public Class CabineTRACKCoreService
 
   End Function
 
-  Private Function ExecuteIdCommand(ByVal cn As SqlConnection, _
-                                    ByVal skf As Long, _
-                                    ByRef message As String) As Boolean
+  Private Function DeleteTrailerDetails(ByVal cn As SqlConnection, _
+                                        ByVal loadId As Long, _
+                                        ByRef message As String) As Boolean
 
-    ExecuteIdCommand = False
+    DeleteTrailerDetails = False
     message = Nothing
 
     Try
@@ -138,16 +138,16 @@ Partial Public Class CabineTRACKCoreService
       Using DCmd As SqlCommand = cn.CreateCommand()
 
         DCmd.CommandText = TRAILER_STAMP_DELETE
-        DCmd.Parameters.AddWithValue("@lngFkey", skf)
+        DCmd.Parameters.AddWithValue("@lngFkey", loadId)
 
         DCmd.ExecuteNonQuery()
 
-        ExecuteIdCommand = True
+        DeleteTrailerDetails = True
 
       End Using
 
     Catch ex As Exception
-      ExecuteIdCommand = False
+      DeleteTrailerDetails = False
       message = ex.Message
       Logger.Write(LogLevel.Warn, "CabineTRACKCoreService.CabinetOuterUpdate message[{0}] skf[{1}]. {2}", ex.Message)
     End Try

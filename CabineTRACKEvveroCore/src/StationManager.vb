@@ -367,7 +367,7 @@ Public Class StationManager
                 For Each StnInfo As StationInfo In mStnInfoList
                     If StnInfo.IsConnected Then
                         If StnInfo.LastTxTime <= TimeOfLastCheck Then
-                            CabineTRACKCoreService.LoadMiscLabelsForStation(StnInfo.StnMaster)
+                            CabineTRACKCoreService.RefreshStationAuthorization(StnInfo.StnMaster)
                             ' Copies the current status and clears only IsOnLine, so the other
                             ' fields are kept.
                             Dim NewStatus As StationStatus = New StationStatus

@@ -185,7 +185,7 @@ Public Class SystemManager
 
 		' Subscribing before the connection tests lets any state change they raise update the
 		' shared status fields.
-		AddHandler CabineTRACKCoreService.StateChangedHandler, AddressOf CabineTRACK_DatabaseConnectionStateChanged
+		AddHandler CabineTRACKCoreService.DatabaseConnectionStateChanged, AddressOf CabineTRACK_DatabaseConnectionStateChanged
 
 		CabineTRACKCoreService.TestConnection(DatabasePaths.BuildCabineTrackConnection())
 

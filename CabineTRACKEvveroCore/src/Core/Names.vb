@@ -31,9 +31,9 @@ End Class
 
 Friend NotInheritable Class KindredStrings
     Friend Const SQL_CLIENT_LIB As String = "dbo"
-    Friend Const ID_PARAM As String = "@WorkOrder"
-    Friend Const COMPLETED_BY_UNIX_TIME_PARAM As String = "@ProductionNumber"
-    Friend Const COMPLETED_BY_DATE_ZONE2_PARAM As String = "@MNum"
+    Friend Const WORK_ORDER_PARAM As String = "@WorkOrder"
+    Friend Const PRODUCTION_NUMBER_PARAM As String = "@ProductionNumber"
+    Friend Const MNUM_PARAM As String = "@MNum"
     Friend Const STATION_MASTER_ID_PARAM As String = "@StationMasterId"
     Friend Const ITEM_CODE_PARAM As String = "@ItemCode"
     Friend Const MISC_LABEL_BARCODE_PARAM As String = "@MiscLabelBarcode"
@@ -59,7 +59,7 @@ Friend NotInheritable Class KindredStrings
     Friend Const GET_MISC_LABEL_DATA_QUERY_FAIL_RESPONSE As String = "Reading the misc label data failed: {0}"
     Friend Const GET_MISC_LABEL_DATA_FAIL_RESPONSE As String = "Loading the misc label data failed: {0}"
     Friend Const GET_MISC_LABEL_COUNT_FAIL_RESPONSE As String = "Counting the misc labels failed: {0}"
-    Friend Const LOAD_MISC_LABELS_FAIL_RESPONSE As String = "Refreshing the station failed: {0}"
+    Friend Const REFRESH_STATION_FAIL_RESPONSE As String = "Refreshing the station failed: {0}"
     Friend Const EXECUTE_COMMAND_WITH_RESULT_FAIL_RESPONSE As String = "The station table cannot be read: {0}"
     Friend Const EXECUTE_COMMAND_WITHOUT_RESULT_FAIL_RESPONSE As String = "The label tables cannot be read: {0}"
 End Class
