@@ -9,9 +9,6 @@ Partial Public Class CabineTRACKCoreService
 
 #Region "Names"
 
-    ' The store statuses carry the names the system manager matches.
-    Private Const TXT_DATABASE_UNABLE_TO_CONNECT As String = CTrackDbFact.TypeName
-    Private Const TXT_DATABASE_OK As String = CTrackDbLocl.TypeName
     Private Const TXT_DATABASE_UNAVAILABLE As String = "The database is unavailable."
     Private Const TXT_UNABLE_TO_AUTHENTICATE As String = "Unable to authenticate the station."
     Private Const TXT_INACTIVE_DEVICE As String = "The station is not active."
@@ -119,17 +116,6 @@ Partial Public Class CabineTRACKCoreService
         Response.SetError(Code, Message)
     End Sub
 
-    ''' <summary>
-    ''' Marks a response that came through every check as successful.
-    ''' </summary>
-    Private Shared Sub NotNothing(ByVal Response As CoreMessage)
-        If Response IsNot Nothing Then Response.SetOK()
-    End Sub
-
-    Private Shared Function IfIs(Of T As CoreMessage)(ByVal Message As Object) As Boolean
-        Return TypeOf Message Is T AndAlso CoreMessage.IsError(DirectCast(Message, T))
-    End Function
-
     Private Shared Sub LogEvent(Of T)(ByVal Level As LogLevel, ByVal Format As String, ByVal ParamArray Args() As Object)
         Logger.LogEvent(Of T)(Level, Format, Args)
     End Sub
@@ -138,7 +124,7 @@ Partial Public Class CabineTRACKCoreService
     ''' Marks a response that no path has given an error as successful, and logs it.
     ''' </summary>
     Private Shared Sub LogResponse(ByVal Response As CoreMessage)
-        If Response.ErrCode = ErrorCode.REQ_INIT_FLAG Then NotNothing(Response)
+        If Response.ErrCode = ErrorCode.REQ_INIT_FLAG Then Response.SetOK()
         Log(LogLevel.Debug, "{0}: {1} {2}", Response.GetType().Name, Response.ErrCode, Response.ErrMsg)
     End Sub
 

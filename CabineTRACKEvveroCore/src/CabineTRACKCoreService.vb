@@ -14,8 +14,8 @@ Partial Public Class CabineTRACKCoreService
     Public Shared Event ClientTransactionReceived As ClientTransactionReceivedDelegate
     Public Shared Event ClientConnectionChanged As ClientConnectionChangeDelegate
     Public Shared Event DBConnectionStateChange As ServiceStateChangedDelegate
-    Private Shared PrimaryStatus As ServiceStatus = MakeStatus(TXT_DATABASE_UNABLE_TO_CONNECT, False, "")
-    Private Shared SecondaryStatus As ServiceStatus = MakeStatus(TXT_DATABASE_OK, False, "")
+    Private Shared PrimaryStatus As ServiceStatus = MakeStatus(CTrackDbFact.TypeName, False, "")
+    Private Shared SecondaryStatus As ServiceStatus = MakeStatus(CTrackDbLocl.TypeName, False, "")
 
     Public Sub New()
 

@@ -131,7 +131,7 @@ Public Class frmEditStation
 
         ' << ***** Checks Specific To The IP Address Control Boxes ***** >>
 
-        m_FormValidator.IsIPAddress(Me.txtIPAddress, ValidateAgainst.SystemId)
+        m_FormValidator.IsIPAddress(Me.txtIPAddress, ValidateAgainst.IPAddress)
 
         ' << ***** Checks Specific To The Activation Key Control Box ***** >>
 
@@ -236,7 +236,7 @@ Public Class frmEditStation
                 ' Stations with the entered name are skipped, so an edited station does not clash
                 ' with its own stored address.
                 If (String.Compare(strTargetStation, OtherStation.Name, True) <> 0) Then
-                    If (String.Compare(strTargetSystem, OtherStation.SystemId, True) = 0) Then
+                    If (String.Compare(strTargetSystem, OtherStation.IPAddress, True) = 0) Then
                         MessageBox.Show(String.Format("The IP address '{0}' is already in use by another station and cannot be assigned to '{1}'.", strTargetSystem, strTargetStation), My.Resources.strErrorTitle, MessageBoxButtons.OK, MessageBoxIcon.Warning)
                         Return False
                     End If
@@ -265,7 +265,7 @@ Public Class frmEditStation
             ' And store the properties.
             m_StnConfig.Name = Trim(txtName.Text)
             m_StnConfig.Description = Trim(txtDescription.Text)
-            m_StnConfig.SystemId = Trim(txtIPAddress.Text)
+            m_StnConfig.IPAddress = Trim(txtIPAddress.Text)
 
             m_StnConfig.ActivationKey = (rtxActivationKey.Text)
             m_StnConfig.LicenseKey = (rtxLicenseKey.Text)

@@ -31,19 +31,6 @@ Namespace RenleTro.CabineTRACK.Evvero.Core
         Public Property AuthTimestamp As Date = Date.Now
         Public Property Enabled As Boolean = True
 
-        ''' <summary>
-        ''' The dialog's name for IPAddress.
-        ''' </summary>
-        <Runtime.Serialization.IgnoreDataMember>
-        Public Property SystemId As String
-            Get
-                Return IPAddress
-            End Get
-            Set(value As String)
-                IPAddress = value
-            End Set
-        End Property
-
         Public ReadOnly Property ClientCode As String
             Get
                 Return Name
