@@ -27,21 +27,21 @@ Partial Public Class CabineTRACKCoreService
             Using cmd As SqlCommand = conn.CreateCommand
                 'Setup command
                 cmd.CommandText = My.Resources.SelectPartChildLabelsByComponentReceivingItemId
-                variance.appendParameter(cmd, "Identifier", SqlDbType.VarChar, partlabelIdentifier)
-                variance.appendParameter(cmd, "ComponentReceivingTableId", componentReceivingTableId)
+                SqlHelper.appendParameter(cmd, "Identifier", SqlDbType.VarChar, partlabelIdentifier)
+                SqlHelper.appendParameter(cmd, "ComponentReceivingTableId", componentReceivingTableId)
 
                 'Execute Reader
                 Using lReader As SqlDataReader = cmd.ExecuteReader
                     While lReader.Read
 
                         Dim arecord As New ChildLabelRecord With {
-                            .OrderNumber = variance.checkForSqlNull(Of String)(lReader("OrderNumber")),
-                            .ChildNumber = variance.checkForSqlNull(Of Integer)(lReader("ChildNumber")),
-                            .Quantity = variance.checkForSqlNull(Of Integer)(lReader("Quantity")),
-                            .ItemNumber = variance.checkForSqlNull(Of Integer)(lReader("ItemNumber")),
-                            .Identifier = variance.checkForSqlNull(Of Integer)(lReader("Identifier")),
-                            .RFIDEPC = variance.checkForSqlNull(Of String)(lReader("RFIDEPC")),
-                            .CreateTime = variance.checkForSqlNull(Of DateTime)(lReader("CreateTime"))
+                            .OrderNumber = SqlHelper.checkForSqlNull(Of String)(lReader("OrderNumber")),
+                            .ChildNumber = SqlHelper.checkForSqlNull(Of Integer)(lReader("ChildNumber")),
+                            .Quantity = SqlHelper.checkForSqlNull(Of Integer)(lReader("Quantity")),
+                            .ItemNumber = SqlHelper.checkForSqlNull(Of Integer)(lReader("ItemNumber")),
+                            .Identifier = SqlHelper.checkForSqlNull(Of Integer)(lReader("Identifier")),
+                            .RFIDEPC = SqlHelper.checkForSqlNull(Of String)(lReader("RFIDEPC")),
+                            .CreateTime = SqlHelper.checkForSqlNull(Of DateTime)(lReader("CreateTime"))
                         }
 
                         alabels.Add(arecord)
@@ -98,12 +98,12 @@ Partial Public Class CabineTRACKCoreService
                         While lReader.Read
 
                             Dim arecord As New ChildLabelRecord With {
-                                .OrderNumber = variance.checkForSqlNull(Of String)(lReader("OrderNumber")),
-                                .ChildNumber = variance.checkForSqlNull(Of Integer)(lReader("ChildNumber")),
-                                .Quantity = variance.checkForSqlNull(Of Integer)(lReader("Quantity")),
-                                .ItemNumber = variance.checkForSqlNull(Of Integer)(lReader("ItemNumber")),
-                                .Identifier = variance.checkForSqlNull(Of Integer)(lReader("Identifier")),
-                                .RFIDEPC = variance.checkForSqlNull(Of String)(lReader("RFIDEPC"))
+                                .OrderNumber = SqlHelper.checkForSqlNull(Of String)(lReader("OrderNumber")),
+                                .ChildNumber = SqlHelper.checkForSqlNull(Of Integer)(lReader("ChildNumber")),
+                                .Quantity = SqlHelper.checkForSqlNull(Of Integer)(lReader("Quantity")),
+                                .ItemNumber = SqlHelper.checkForSqlNull(Of Integer)(lReader("ItemNumber")),
+                                .Identifier = SqlHelper.checkForSqlNull(Of Integer)(lReader("Identifier")),
+                                .RFIDEPC = SqlHelper.checkForSqlNull(Of String)(lReader("RFIDEPC"))
                             }
 
                             alabels.Add(arecord)
@@ -168,8 +168,8 @@ Partial Public Class CabineTRACKCoreService
                     ' the caller gets identifier 0 and item number "0".
                     Using lReader As SqlDataReader = cmd.ExecuteReader
                         While lReader.Read
-                            out_labelIdentifier = variance.checkForSqlNull(Of Integer)(lReader("Identifier"))
-                            out_itemNumber = CStr(variance.checkForSqlNull(Of Integer)(lReader("ItemNumber")))
+                            out_labelIdentifier = SqlHelper.checkForSqlNull(Of Integer)(lReader("Identifier"))
+                            out_itemNumber = CStr(SqlHelper.checkForSqlNull(Of Integer)(lReader("ItemNumber")))
                         End While
                     End Using
 
@@ -207,10 +207,10 @@ Partial Public Class CabineTRACKCoreService
             Using cmd As SqlCommand = conn.CreateCommand
                 'Setup command
                 cmd.CommandText = My.Resources.InsertComponentReceiving
-                variance.appendParameter(cmd, "Identifier", SqlDbType.VarChar, partlabelIdentifier)
-                variance.appendParameter(cmd, "PackingSlipNumber", SqlDbType.VarChar, packingSlipNumber)
-                variance.appendParameter(cmd, "ArrivedDate", effectiveDate)
-                variance.appendParameter(cmd, "PreferredBinIdentifier", preferredBinIdentifier)
+                SqlHelper.appendParameter(cmd, "Identifier", SqlDbType.VarChar, partlabelIdentifier)
+                SqlHelper.appendParameter(cmd, "PackingSlipNumber", SqlDbType.VarChar, packingSlipNumber)
+                SqlHelper.appendParameter(cmd, "ArrivedDate", effectiveDate)
+                SqlHelper.appendParameter(cmd, "PreferredBinIdentifier", preferredBinIdentifier)
 
                 cmd.ExecuteNonQuery()
 
@@ -251,14 +251,14 @@ Partial Public Class CabineTRACKCoreService
                 ' must name an existing procedure.
                 cmd.CommandType = CommandType.StoredProcedure
 
-                variance.appendParameter(cmd, "identifier", partlabelIdentifier)
-                variance.appendParameter(cmd, "ComponentReceivingItemId", out_componentReceivingItemId, SqlDbType.Int, , True)
+                SqlHelper.appendParameter(cmd, "identifier", partlabelIdentifier)
+                SqlHelper.appendParameter(cmd, "ComponentReceivingItemId", out_componentReceivingItemId, SqlDbType.Int, , True)
 
                 Using lReader As SqlDataReader = cmd.ExecuteReader
                     ' Only the last row's bin identifier is kept. With no rows, the bin
                     ' identifier stays Nothing.
                     While lReader.Read
-                        out_preferredBinIdentifier = variance.checkForSqlNull(Of String)(lReader("PreferredBinIdentifier"))
+                        out_preferredBinIdentifier = SqlHelper.checkForSqlNull(Of String)(lReader("PreferredBinIdentifier"))
                     End While
 
 
@@ -266,7 +266,7 @@ Partial Public Class CabineTRACKCoreService
 
                 ' The output parameter is read only after the reader's Using block ends,
                 ' because ADO.NET fills output parameters only once the reader is closed.
-                out_componentReceivingItemId = variance.checkForSqlNull(Of String)(cmd.Parameters("ComponentReceivingItemId").Value)
+                out_componentReceivingItemId = SqlHelper.checkForSqlNull(Of String)(cmd.Parameters("ComponentReceivingItemId").Value)
 
             End Using
 
@@ -294,23 +294,23 @@ Partial Public Class CabineTRACKCoreService
             Using cmd As SqlCommand = conn.CreateCommand
                 'Setup command
                 cmd.CommandText = My.Resources.UpdateComponentReceivingReferenceNumbers
-                variance.appendParameter(cmd, "ComponentReceivingTableId", componentReceivingItemId)
+                SqlHelper.appendParameter(cmd, "ComponentReceivingTableId", componentReceivingItemId)
 
                 ' Blank or whitespace-only numbers are stored as database NULL rather than as
                 ' an empty or padded string.
                 If (String.IsNullOrWhiteSpace(purchaseOrderNumber)) Then
-                    variance.appendParameter(cmd, "PurchaseOrderNumber", DBNull.Value)
+                    SqlHelper.appendParameter(cmd, "PurchaseOrderNumber", DBNull.Value)
                 Else
-                    variance.appendParameter(cmd, "PurchaseOrderNumber", purchaseOrderNumber)
+                    SqlHelper.appendParameter(cmd, "PurchaseOrderNumber", purchaseOrderNumber)
                 End If
 
 
                 ' Handled the same way as the purchase order: whitespace-only input becomes
                 ' NULL.
                 If (String.IsNullOrWhiteSpace(invoiceReferenceNumber)) Then
-                    variance.appendParameter(cmd, "InvoiceNumber", DBNull.Value)
+                    SqlHelper.appendParameter(cmd, "InvoiceNumber", DBNull.Value)
                 Else
-                    variance.appendParameter(cmd, "InvoiceNumber", invoiceReferenceNumber)
+                    SqlHelper.appendParameter(cmd, "InvoiceNumber", invoiceReferenceNumber)
                 End If
 
                 cmd.ExecuteNonQuery()
@@ -343,8 +343,8 @@ Partial Public Class CabineTRACKCoreService
             Using cmd As SqlCommand = conn.CreateCommand
                 'Setup command
                 cmd.CommandText = My.Resources.ReceiveComponent
-                variance.appendParameter(cmd, "ArrivalCodeIdentifier", arrivalCodeIdentifier)
-                variance.appendParameter(cmd, "ComponentReceivingItemId", componentReceivingItemId)
+                SqlHelper.appendParameter(cmd, "ArrivalCodeIdentifier", arrivalCodeIdentifier)
+                SqlHelper.appendParameter(cmd, "ComponentReceivingItemId", componentReceivingItemId)
 
                 'variance is that this method should return 
                 '0 for success rather than number of records modified

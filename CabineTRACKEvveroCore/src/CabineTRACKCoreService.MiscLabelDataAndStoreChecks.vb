@@ -29,38 +29,38 @@ Partial Public Class CabineTRACKCoreService
                 ' This inner handler logs query and reading failures. The outer handler logs
                 ' failures raised while creating the command.
                 Try
-                    command.Parameters.AddWithValue(KindredStrings.WORK_ORDER_PARAM, workOrder)
+                    command.Parameters.AddWithValue(QueryStrings.WORK_ORDER_PARAM, workOrder)
 
-                    command.Parameters.AddWithValue(KindredStrings.PRODUCTION_NUMBER_PARAM, productionNumber)
+                    command.Parameters.AddWithValue(QueryStrings.PRODUCTION_NUMBER_PARAM, productionNumber)
 
-                    command.Parameters.AddWithValue(KindredStrings.MNUM_PARAM, mnum)
+                    command.Parameters.AddWithValue(QueryStrings.MNUM_PARAM, mnum)
 
-                    command.Parameters.Add(KindredStrings.STATION_MASTER_ID_PARAM, SqlDbType.Int)
-                    command.Parameters(KindredStrings.STATION_MASTER_ID_PARAM).Direction = ParameterDirection.Output
+                    command.Parameters.Add(QueryStrings.STATION_MASTER_ID_PARAM, SqlDbType.Int)
+                    command.Parameters(QueryStrings.STATION_MASTER_ID_PARAM).Direction = ParameterDirection.Output
 
                     Using reader As SqlDataReader = command.ExecuteReader
                         While reader.Read
 
                             Dim record As MiscLabelDataRecord = New MiscLabelDataRecord
-                            record.RecId = GetInt(reader(KindredStrings.REC_ID_FIELD))
-                            record.ProductionNumber = GetInt(reader(KindredStrings.PROD_NUM_FIELD))
-                            record.PackageNumber = GetInt(reader(KindredStrings.PACKAGE_NUM_FIELD))
-                            record.ItemName = GetString(reader(KindredStrings.ITEM_NAME_FIELD), , False)
-                            record.Qty = GetInt(reader(KindredStrings.QTY_FIELD))
-                            record.UOM = GetString(reader(KindredStrings.UOM_FIELD), , False)
-                            record.CurrItemName = GetString(reader(KindredStrings.CURR_ITEM_NAME_FIELD), , False)
-                            record.WoodType = GetString(reader(KindredStrings.WOOD_TYPE_FIELD), , False)
-                            record.Finish = GetString(reader(KindredStrings.FINISH_FIELD), , False)
-                            record.Sheen = GetString(reader(KindredStrings.SHEEN_FIELD), , False)
-                            record.Spatter = GetString(reader(KindredStrings.SPATTER_FIELD), , False)
-                            record.Distressing = GetString(reader(KindredStrings.DISTRESSING_FIELD), , False)
-                            record.ScheduleNumber = GetString(reader(KindredStrings.SCHEDULE_NUM_FIELD), , False)
+                            record.RecId = GetInt(reader(QueryStrings.REC_ID_FIELD))
+                            record.ProductionNumber = GetInt(reader(QueryStrings.PROD_NUM_FIELD))
+                            record.PackageNumber = GetInt(reader(QueryStrings.PACKAGE_NUM_FIELD))
+                            record.ItemName = GetString(reader(QueryStrings.ITEM_NAME_FIELD), , False)
+                            record.Qty = GetInt(reader(QueryStrings.QTY_FIELD))
+                            record.UOM = GetString(reader(QueryStrings.UOM_FIELD), , False)
+                            record.CurrItemName = GetString(reader(QueryStrings.CURR_ITEM_NAME_FIELD), , False)
+                            record.WoodType = GetString(reader(QueryStrings.WOOD_TYPE_FIELD), , False)
+                            record.Finish = GetString(reader(QueryStrings.FINISH_FIELD), , False)
+                            record.Sheen = GetString(reader(QueryStrings.SHEEN_FIELD), , False)
+                            record.Spatter = GetString(reader(QueryStrings.SPATTER_FIELD), , False)
+                            record.Distressing = GetString(reader(QueryStrings.DISTRESSING_FIELD), , False)
+                            record.ScheduleNumber = GetString(reader(QueryStrings.SCHEDULE_NUM_FIELD), , False)
                             ' A missing delivery date becomes Date.MinValue rather than raising an
                             ' error.
-                            record.CompletedByDate = GetDateTime(reader(KindredStrings.DELIVERY_DATE_FIELD), Date.MinValue)
-                            record.WorkOrder = GetString(reader(KindredStrings.WO_NUM_FIELD), , False)
-                            record.ItemType = GetString(reader(KindredStrings.ITEM_TYPE_FIELD), , False)
-                            record.MNum = GetInt(reader(KindredStrings.MNUM_FIELD))
+                            record.CompletedByDate = GetDateTime(reader(QueryStrings.DELIVERY_DATE_FIELD), Date.MinValue)
+                            record.WorkOrder = GetString(reader(QueryStrings.WO_NUM_FIELD), , False)
+                            record.ItemType = GetString(reader(QueryStrings.ITEM_TYPE_FIELD), , False)
+                            record.MNum = GetInt(reader(QueryStrings.MNUM_FIELD))
                             ' Each row replaces the previous one, so when several rows come back
                             ' the last one is kept.
                             data = record
@@ -71,14 +71,14 @@ Partial Public Class CabineTRACKCoreService
                     ' Output parameters are only filled once the reader is closed, so this read
                     ' must stay after the Using block. A DBNull value makes CInt throw, and the
                     ' call then reports failure.
-                    Dim stationMasterId As Integer = CInt(command.Parameters(KindredStrings.STATION_MASTER_ID_PARAM).Value)
+                    Dim stationMasterId As Integer = CInt(command.Parameters(QueryStrings.STATION_MASTER_ID_PARAM).Value)
                     success = True
                 Catch ex As Exception
-                    LogError(LogLevel.Error, KindredStrings.GET_MISC_LABEL_DATA_QUERY_FAIL_RESPONSE, ex.Message)
+                    LogError(LogLevel.Error, QueryStrings.GET_MISC_LABEL_DATA_QUERY_FAIL_RESPONSE, ex.Message)
                 End Try
             End Using
         Catch ex As Exception
-            LogError(LogLevel.Error, KindredStrings.GET_MISC_LABEL_DATA_FAIL_RESPONSE, ex.Message)
+            LogError(LogLevel.Error, QueryStrings.GET_MISC_LABEL_DATA_FAIL_RESPONSE, ex.Message)
         End Try
 
         Return success
@@ -98,12 +98,12 @@ Partial Public Class CabineTRACKCoreService
 
         Try
             Using command As SqlCommand = connection.CreateCommand
-                command.CommandText = KindredStrings.SQL_CLIENT_LIB & ".usp_GetMiscLabelCount"
+                command.CommandText = QueryStrings.SQL_CLIENT_LIB & ".usp_GetMiscLabelCount"
                 command.CommandType = CommandType.StoredProcedure
 
-                command.Parameters.AddWithValue(KindredStrings.ITEM_CODE_PARAM, itemCode)
+                command.Parameters.AddWithValue(QueryStrings.ITEM_CODE_PARAM, itemCode)
 
-                command.Parameters.AddWithValue(KindredStrings.MISC_LABEL_BARCODE_PARAM, miscLabelBarcode)
+                command.Parameters.AddWithValue(QueryStrings.MISC_LABEL_BARCODE_PARAM, miscLabelBarcode)
 
                 labelCount = command.ExecuteScalar
 
@@ -120,7 +120,7 @@ Partial Public Class CabineTRACKCoreService
         Catch ex As Exception
             success = False
 
-            LogError(LogLevel.Error, KindredStrings.GET_MISC_LABEL_COUNT_FAIL_RESPONSE, ex.Message)
+            LogError(LogLevel.Error, QueryStrings.GET_MISC_LABEL_COUNT_FAIL_RESPONSE, ex.Message)
         End Try
 
         Return success
@@ -144,7 +144,7 @@ Partial Public Class CabineTRACKCoreService
             End Using
         Catch ex As Exception
             success = False
-            LogError(LogLevel.Error, KindredStrings.REFRESH_STATION_FAIL_RESPONSE, ex)
+            LogError(LogLevel.Error, QueryStrings.REFRESH_STATION_FAIL_RESPONSE, ex)
         End Try
 
         Return success
@@ -161,14 +161,14 @@ Partial Public Class CabineTRACKCoreService
             Using connection As SqlConnection = New SqlConnection(Global.Core.DatabasePaths.BuildCabineTrackConnection())
                 Dim errorMessage As String = ""
                 If TryOpenConnection(connection, errorMessage) Then
-                    Using command As SqlCommand = New SqlCommand(KindredStrings.EXECUTE_COMMAND_WITH_RESULT_SQL, connection)
+                    Using command As SqlCommand = New SqlCommand(QueryStrings.EXECUTE_COMMAND_WITH_RESULT_SQL, connection)
                         command.ExecuteNonQuery()
                         success = True
                     End Using
                 End If
             End Using
         Catch ex As Exception
-            LogError(LogLevel.Error, KindredStrings.EXECUTE_COMMAND_WITH_RESULT_FAIL_RESPONSE, ex)
+            LogError(LogLevel.Error, QueryStrings.EXECUTE_COMMAND_WITH_RESULT_FAIL_RESPONSE, ex)
             success = False
         End Try
 
@@ -185,14 +185,14 @@ Partial Public Class CabineTRACKCoreService
             Using connection As SqlConnection = New SqlConnection(Global.Core.DatabasePaths.BuildCabineTrackConnection())
                 Dim errorMessage As String = ""
                 If TryOpenConnection(connection, errorMessage) Then
-                    Using command As SqlCommand = New SqlCommand(KindredStrings.EXECUTE_COMMAND_WITHOUT_RESULT_SQL, connection)
+                    Using command As SqlCommand = New SqlCommand(QueryStrings.EXECUTE_COMMAND_WITHOUT_RESULT_SQL, connection)
                         command.ExecuteNonQuery()
                         success = True
                     End Using
                 End If
             End Using
         Catch ex As Exception
-            LogError(LogLevel.Error, KindredStrings.EXECUTE_COMMAND_WITHOUT_RESULT_FAIL_RESPONSE, ex)
+            LogError(LogLevel.Error, QueryStrings.EXECUTE_COMMAND_WITHOUT_RESULT_FAIL_RESPONSE, ex)
             success = False
         End Try
 

@@ -29,7 +29,7 @@ Friend NotInheritable Class Config
     Friend Const ParamNameUnitOfMeasure As String = "@UnitOfMeasure"
 End Class
 
-Friend NotInheritable Class KindredStrings
+Friend NotInheritable Class QueryStrings
     Friend Const SQL_CLIENT_LIB As String = "dbo"
     Friend Const WORK_ORDER_PARAM As String = "@WorkOrder"
     Friend Const PRODUCTION_NUMBER_PARAM As String = "@ProductionNumber"
@@ -136,7 +136,7 @@ End Class
 ''' <summary>
 ''' Parameter and null helpers of the component receiving queries.
 ''' </summary>
-Friend NotInheritable Class variance
+Friend NotInheritable Class SqlHelper
 
     Friend Shared Sub appendParameter(ByVal Cmd As SqlClient.SqlCommand, ByVal Name As String, ByVal Type As SqlDbType, ByVal Value As Object)
         Cmd.Parameters.Add(Name, Type).Value = If(Value, DBNull.Value)
