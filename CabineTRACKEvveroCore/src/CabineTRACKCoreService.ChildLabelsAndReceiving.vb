@@ -14,7 +14,7 @@ Partial Public Class CabineTRACKCoreService
     Implements RenleTro.CabineTRACK.Evvero.Core.ICoreService
 
 
-    Private Function LoadChildLabelsByOrder(conn As SqlClient.SqlConnection, partlabelIdentifier As String, componentReceivingTableId As Integer,
+    Private Function LoadChildLabelsByOrder(conn As SqlClient.SqlConnection, orderNumber As String, productionNumber As Integer,
                                              ByRef alabels As List(Of ChildLabelRecord)) As Boolean
 
         Dim lSuccess As Boolean = True
@@ -27,8 +27,8 @@ Partial Public Class CabineTRACKCoreService
             Using cmd As SqlCommand = conn.CreateCommand
                 'Setup command
                 cmd.CommandText = My.Resources.SelectPartChildLabelsByComponentReceivingItemId
-                SqlHelper.appendParameter(cmd, "Identifier", SqlDbType.VarChar, partlabelIdentifier)
-                SqlHelper.appendParameter(cmd, "ComponentReceivingTableId", componentReceivingTableId)
+                SqlHelper.appendParameter(cmd, "Identifier", SqlDbType.VarChar, orderNumber)
+                SqlHelper.appendParameter(cmd, "ComponentReceivingTableId", productionNumber)
 
                 'Execute Reader
                 Using lReader As SqlDataReader = cmd.ExecuteReader
@@ -134,9 +134,9 @@ Partial Public Class CabineTRACKCoreService
 
     ''' <summary>
     ''' Reads the label identifier and item number of the specified
-    ''' part label through the label counter stored procedure
+    ''' order and production number through the label counter stored procedure
     ''' </summary>
-    Private Function LoadLabelCounter(conn As SqlClient.SqlConnection, partlabelIdentifier As String, componentReceivingTableId As Integer,
+    Private Function LoadLabelCounter(conn As SqlClient.SqlConnection, orderNumber As String, productionNumber As Integer,
                                       ByRef out_labelIdentifier As Integer, ByRef out_itemNumber As String) As Boolean
 
         Dim lSuccess As Boolean = False
@@ -157,8 +157,8 @@ Partial Public Class CabineTRACKCoreService
                 cmd.CommandType = CommandType.StoredProcedure
 
                 Try
-                    cmd.Parameters.AddWithValue("@Identifier", partlabelIdentifier)
-                    cmd.Parameters.AddWithValue("@ComponentReceivingTableId", componentReceivingTableId)
+                    cmd.Parameters.AddWithValue("@Identifier", orderNumber)
+                    cmd.Parameters.AddWithValue("@ComponentReceivingTableId", productionNumber)
                     cmd.Parameters.Add("@Counter", SqlDbType.Int)
                     ' The direction has to be set before ExecuteReader runs; otherwise the
                     ' procedure's counter is not passed back.

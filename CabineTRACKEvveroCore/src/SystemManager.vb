@@ -233,7 +233,7 @@ Public Class SystemManager
 	End Function
 
 	Public Shared Function UpdateStationList() As Boolean
-		If Not Nothing Is mStnMgr Then
+		If mStnMgr IsNot Nothing Then
 			mStnMgr.UpdateStationList()
 			Return True
 		Else
